@@ -1,11 +1,11 @@
 Option Strict Off
 Option Explicit On
 
-Imports cspCalculateStructure.modServer
-Imports cspModCommon.modCommon
+Imports pelnodexCalculateStructure.modServer
+Imports pelnodexModCommon.modCommon
 Imports Newtonsoft.Json
-Imports cspLogs
-Imports cspVarSetup.modVariable
+Imports pelnodexLogs
+Imports pelnodexVarSetup.modVariable
 
 Partial Public Class Server
     Inherits System.Windows.Forms.Form

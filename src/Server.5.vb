@@ -1,7 +1,7 @@
 Imports mileRio.modServer
 Imports Newtonsoft.Json
-Imports cspModCommon.modCommon
-Imports cspMiddleware
+Imports pelnodexModCommon.modCommon
+Imports pelnodexMiddleware
 
 Partial Public Class Server
     Inherits System.Windows.Forms.Form

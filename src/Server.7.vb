@@ -4,11 +4,11 @@ Imports System.IO 'DirectoryInfo
 Imports System.Net.Sockets
 Imports System.Text
 Imports MySql.Data
-Imports cspVarSetup
-Imports cspModCommon.modCommon
+Imports pelnodexVarSetup
+Imports pelnodexModCommon.modCommon
 Imports ConvenientLib.Lambda
-Imports cspLogs.Logs
-Imports cspMiddleware
+Imports pelnodexLogs.Logs
+Imports pelnodexMiddleware
 Partial Public Class Server
     Inherits Form
 
@@ -37,13 +37,13 @@ Partial Public Class Server
                     ' Each table is named after the directory, Saup, ".jr" and the first six
                     ' characters of jymd. kSetup11 = "Y" only switches the directory from
                     ' JinryoDir to MisDir.
-                    query = String.Format(" SELECT jr_jongbl FROM '{0}'
+                    query = String.Format(" SELECT jr_jongbl FROM {0}
                              WHERE jr_saup = '{1}'
                              AND jr_ymd = '{2}'
                              AND jr_chart = '{3}' ", WSREC.MisDir & Saup & ".jr" & Microsoft.VisualBasic.Left(jymd, 6), SqlText(Saup), SqlText(jymd), SqlText(chart))
                     RS = My_SELECT(myCon, query, WSREC.MisDir & Saup)
                 Else
-                    query = String.Format(" SELECT jr_jongbl FROM '{0}'
+                    query = String.Format(" SELECT jr_jongbl FROM {0}
                             WHERE jr_saup = '{1}'
                             AND jr_ymd = '{2}'
                             AND jr_chart = '{3}' ", WSREC.JinryoDir & Saup & ".jr" & Microsoft.VisualBasic.Left(jymd, 6), SqlText(Saup), SqlText(jymd), SqlText(chart))

@@ -402,12 +402,4 @@ Partial Public Class Server
 
     End Function
 
-    ''' <summary>
-    ''' Backslashes are doubled as well as quotes because MySQL treats a backslash as an escape by
-    ''' default. For example, O'Ki\ becomes O''Ki\\.
-    ''' </summary>
-    Private Shared Function SqlEscape(value As String) As String
-        Return Replace(Replace(value, "\", "\\"), "'", "''")
-    End Function
-
 End Class

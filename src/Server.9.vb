@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports cspModCommon.modCommon
+Imports pelnodexModCommon.modCommon
 Imports MySql.Data.MySqlClient
 
 Partial Public Class Server
@@ -597,13 +597,6 @@ Partial Public Class Server
             depositRestSeek = rs.Rows(0).Item("depositRest")
         End If
         rs = Nothing
-    End Function
-
-    Private Shared Function sqlText(value As String) As String
-        ' Nothing becomes an empty literal instead of failing. The result is meant for use
-        ' inside quotes. Numeric values in these queries are concatenated without it.
-        If value Is Nothing Then Return ""
-        Return MySqlHelper.EscapeString(value)
     End Function
 
 End Class

@@ -3,10 +3,10 @@ Imports System.IO
 Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Data.SqlClient
-Imports cspModCommon
-Imports cspModCommon.modCommon
-Imports cspVarSetup
-Imports cspMiddleware.Exceptions
+Imports pelnodexModCommon
+Imports pelnodexModCommon.modCommon
+Imports pelnodexVarSetup
+Imports pelnodexMiddleware.Exceptions
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class Server
@@ -189,6 +189,7 @@ Partial Public Class Server
             If WSREC.MedihomeUsePC = "Y" And WSREC.MedihomePCgubun = "0" Then
                 ListenMedihomeServer(ModMedihome.BaseListR.실손보험청구.IP, CInt(ModMedihome.BaseListR.실손보험청구.ComPort))
                 ListenClickServer()
+                RequestGetJoinSvc = clsMedihome.RequestGetJoinSvcYn(WKSREC(1).Yoyangno)
 
                 Dim MedihomeEXE As String = ""
                 MedihomeEXE = Path.Combine(ModMedihome.BaseListR.실손보험청구.Path, "MEDIHOME", "HWN.Launcher.exe")
@@ -334,6 +335,9 @@ Partial Public Class Server
         Dim sUid As String = "root"
         Dim sPwd As String = "<DB_PASSWORD>"
         Dim sIP As String = "203.0.113.10"
+        ' SuClient.ini key 107 points the central SMS server elsewhere; blank keeps the address above.
+        Dim iniIP As String = SuClientReadToString("107", Application.StartupPath & "\SuClient.ini")
+        If Trim(iniIP) <> "" Then sIP = Trim(iniIP)
 
         Try
             Dim strConn As String = "SERVER=" & sIP & ";"
