@@ -379,6 +379,7 @@ Partial Public Class Server
             snbToSn = False
             Exit Function
         End If
+        BatchInfo = oSNB2R
         ' The period only widens. Symd becomes the earlier of its value and Fymd, and Eymd the
         ' later of its value and Lymd, compared as yyyyMMdd text.
         If Trim(snBPR.Symd) = "" Then

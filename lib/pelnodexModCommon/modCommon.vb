@@ -50,7 +50,8 @@ Public Module modCommon
 
     Public WSREC As New WSRecord
     Public WKSREC() As WKSRecord = {New WKSRecord, New WKSRecord, New WKSRecord, New WKSRecord, New WKSRecord}
-    Public myCon As MySqlConnection
+    ''' <summary>The clinic's connection; an Object, so that DBCONLOAD's ByRef Object fills it at once.</summary>
+    Public myCon As Object
 
     ''' <summary>Shows a message; tests may put their own handler here.</summary>
     Public MsgHandler As Func(Of String, MessageBoxButtons, String, DialogResult) =

@@ -1,0 +1,541 @@
+-- mileRio database schema (MariaDB 10.11, sql_mode ''): drops and recreates cs2002, jinryo01, cpm, cstmpl.
+SET NAMES utf8mb4;
+DROP DATABASE IF EXISTS cs2002;
+DROP DATABASE IF EXISTS jinryo01;
+DROP DATABASE IF EXISTS cpm;
+DROP DATABASE IF EXISTS cstmpl;
+CREATE DATABASE cs2002 DEFAULT CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
+CREATE DATABASE jinryo01 DEFAULT CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
+CREATE DATABASE cpm DEFAULT CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
+CREATE DATABASE cstmpl DEFAULT CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
+USE cs2002;
+
+-- workstation settings, ws_key = WSRecord field name
+CREATE TABLE wssetup (
+  ws_key VARCHAR(40) NOT NULL DEFAULT '' PRIMARY KEY, ws_value VARCHAR(255) NOT NULL DEFAULT ''
+);
+
+-- business units 01..04
+CREATE TABLE saup (
+  sa_no VARCHAR(2) NOT NULL DEFAULT '' PRIMARY KEY, sa_saupno VARCHAR(20) NOT NULL DEFAULT '',
+  sa_daepyo VARCHAR(50) NOT NULL DEFAULT '', sa_sangho VARCHAR(100) NOT NULL DEFAULT '',
+  sa_yoyangno VARCHAR(20) NOT NULL DEFAULT '', sa_telno VARCHAR(20) NOT NULL DEFAULT '',
+  sa_faxno VARCHAR(20) NOT NULL DEFAULT '', sa_emailaddr VARCHAR(100) NOT NULL DEFAULT '',
+  sa_ksetup11 VARCHAR(20) NOT NULL DEFAULT ''
+);
+
+-- a day's closing state per business unit
+CREATE TABLE magam (
+  mg_saup VARCHAR(20) NOT NULL DEFAULT '', mg_ymd VARCHAR(20) NOT NULL DEFAULT '',
+  mg_check VARCHAR(20) NOT NULL DEFAULT '', PRIMARY KEY (mg_saup, mg_ymd)
+);
+
+-- settings groups (실손보험청구/CInsurance)
+CREATE TABLE baselist (
+  bl_gubun VARCHAR(50) NOT NULL DEFAULT '', bl_code VARCHAR(50) NOT NULL DEFAULT '',
+  bl_myung VARCHAR(255) NOT NULL DEFAULT '', bl_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  bl_etc2 VARCHAR(255) NOT NULL DEFAULT '', bl_etc3 VARCHAR(255) NOT NULL DEFAULT '',
+  bl_etc4 VARCHAR(255) NOT NULL DEFAULT '', bl_etc5 VARCHAR(255) NOT NULL DEFAULT '',
+  bl_encdata VARCHAR(1000) NOT NULL DEFAULT '', PRIMARY KEY (bl_gubun, bl_code)
+);
+
+-- patients; wj_jumin = HEX(AES_ENCRYPT(resident number, key))
+CREATE TABLE wj (
+  wj_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, wj_chart VARCHAR(20) NOT NULL DEFAULT '',
+  wj_suname VARCHAR(50) NOT NULL DEFAULT '', wj_jumin VARCHAR(64) NOT NULL DEFAULT '',
+  wj_hptel VARCHAR(50) NOT NULL DEFAULT '', wj_etc14 VARCHAR(20) NOT NULL DEFAULT '',
+  wj_mother VARCHAR(20) NOT NULL DEFAULT '', UNIQUE KEY wj_chart (wj_chart)
+);
+
+-- patients' insurance rows
+CREATE TABLE bh (
+  bh_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, bh_wjauto DOUBLE NOT NULL DEFAULT 0,
+  bh_chart VARCHAR(20) NOT NULL DEFAULT '', bh_chymd VARCHAR(20) NOT NULL DEFAULT '',
+  bh_yuhyung VARCHAR(20) NOT NULL DEFAULT '', bh_saupkiho VARCHAR(20) NOT NULL DEFAULT '',
+  bh_kwange VARCHAR(20) NOT NULL DEFAULT '', bh_piboname VARCHAR(50) NOT NULL DEFAULT '',
+  bh_pibojumin VARCHAR(64) NOT NULL DEFAULT '', bh_jungno VARCHAR(20) NOT NULL DEFAULT '',
+  bh_jongbl VARCHAR(20) NOT NULL DEFAULT '', bh_upchemyung VARCHAR(100) NOT NULL DEFAULT '',
+  bh_sungkiho VARCHAR(20) NOT NULL DEFAULT '', bh_sagoymd VARCHAR(20) NOT NULL DEFAULT '',
+  bh_okymd VARCHAR(20) NOT NULL DEFAULT '', bh_username VARCHAR(50) NOT NULL DEFAULT '',
+  bh_acceptno VARCHAR(20) NOT NULL DEFAULT '', bh_vouchno VARCHAR(20) NOT NULL DEFAULT '',
+  bh_enctype VARCHAR(20) NOT NULL DEFAULT '', KEY bh_chart (bh_chart)
+);
+
+-- outpatient registrations (접수)
+CREATE TABLE jd (
+  jd_ymd VARCHAR(20) NOT NULL DEFAULT '', jd_time VARCHAR(20) NOT NULL DEFAULT '',
+  jd_chart VARCHAR(20) NOT NULL DEFAULT '', jd_jinchal VARCHAR(20) NOT NULL DEFAULT '',
+  jd_saup VARCHAR(20) NOT NULL DEFAULT '', jd_check VARCHAR(20) NOT NULL DEFAULT '',
+  jd_suname VARCHAR(50) NOT NULL DEFAULT '', jd_jumin VARCHAR(64) NOT NULL DEFAULT '',
+  jd_sex VARCHAR(20) NOT NULL DEFAULT '', jd_nai VARCHAR(20) NOT NULL DEFAULT '',
+  jd_boryu VARCHAR(20) NOT NULL DEFAULT '', jd_yuhyung VARCHAR(20) NOT NULL DEFAULT '',
+  jd_chymd VARCHAR(20) NOT NULL DEFAULT '', jd_sayu VARCHAR(255) NOT NULL DEFAULT '',
+  jd_username VARCHAR(50) NOT NULL DEFAULT '', jd_er VARCHAR(20) NOT NULL DEFAULT '',
+  jd_chojae VARCHAR(20) NOT NULL DEFAULT '', jd_gongsang VARCHAR(20) NOT NULL DEFAULT '',
+  jd_yewe VARCHAR(20) NOT NULL DEFAULT '', jd_qualify VARCHAR(20) NOT NULL DEFAULT '',
+  jd_revisit VARCHAR(20) NOT NULL DEFAULT '', jd_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  jd_etc2 VARCHAR(255) NOT NULL DEFAULT '', jd_etc3 VARCHAR(255) NOT NULL DEFAULT '',
+  jd_etc4 VARCHAR(255) NOT NULL DEFAULT '', jd_etc20 VARCHAR(255) NOT NULL DEFAULT '',
+  jd_indate VARCHAR(20) NOT NULL DEFAULT '', jd_dcuser VARCHAR(50) NOT NULL DEFAULT '',
+  jd_dcdate VARCHAR(20) NOT NULL DEFAULT '', PRIMARY KEY (jd_ymd, jd_time, jd_chart, jd_jinchal)
+);
+
+-- reservations
+CREATE TABLE yk (
+  yk_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, yk_chart VARCHAR(20) NOT NULL DEFAULT '',
+  yk_ykymd VARCHAR(20) NOT NULL DEFAULT '', yk_yktime VARCHAR(20) NOT NULL DEFAULT '',
+  yk_jinchal VARCHAR(20) NOT NULL DEFAULT '', yk_dc VARCHAR(20) NOT NULL DEFAULT '',
+  yk_check VARCHAR(20) NOT NULL DEFAULT '', KEY yk_chart (yk_chart, yk_ykymd)
+);
+
+-- admissions (it_gubun '2' = discharged on it_teymd)
+CREATE TABLE it (
+  it_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, it_saup VARCHAR(20) NOT NULL DEFAULT '',
+  it_chart VARCHAR(20) NOT NULL DEFAULT '', it_ibymd VARCHAR(20) NOT NULL DEFAULT '',
+  it_gubun VARCHAR(20) NOT NULL DEFAULT '', it_teymd VARCHAR(20) NOT NULL DEFAULT '',
+  it_gongsang VARCHAR(20) NOT NULL DEFAULT '', KEY it_chart (it_chart)
+);
+
+-- admission extras
+CREATE TABLE ich (
+  ch_itauto DOUBLE NOT NULL DEFAULT 0 PRIMARY KEY, ch_etc2 VARCHAR(20) NOT NULL DEFAULT ''
+);
+
+-- doctors; valid from doctor_ymd until doctor_jungji ('' = still working)
+CREATE TABLE doctor (
+  doctor_code VARCHAR(20) NOT NULL DEFAULT '', doctor_kwamok VARCHAR(20) NOT NULL DEFAULT '',
+  doctor_name VARCHAR(50) NOT NULL DEFAULT '', doctor_myung VARCHAR(50) NOT NULL DEFAULT '',
+  doctor_meonheo VARCHAR(20) NOT NULL DEFAULT '', doctor_saup VARCHAR(20) NOT NULL DEFAULT '',
+  doctor_ymd VARCHAR(20) NOT NULL DEFAULT '', doctor_jungji VARCHAR(20) NOT NULL DEFAULT '',
+  doctor_etc3 VARCHAR(20) NOT NULL DEFAULT '', doctor_etc15 VARCHAR(20) NOT NULL DEFAULT '',
+  PRIMARY KEY (doctor_code, doctor_ymd)
+);
+
+-- departments, kt_code '16' + kwamok
+CREATE TABLE kt (
+  kt_code VARCHAR(20) NOT NULL DEFAULT '' PRIMARY KEY, kt_myung VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+-- department closed on a day (jc_timegubun 당일/오전/오후/진료)
+CREATE TABLE jinryoclose (
+  jc_code VARCHAR(20) NOT NULL DEFAULT '', jc_ymd VARCHAR(20) NOT NULL DEFAULT '',
+  jc_timegubun VARCHAR(20) NOT NULL DEFAULT '', jc_amtimestart VARCHAR(20) NOT NULL DEFAULT '',
+  jc_amtimesend VARCHAR(20) NOT NULL DEFAULT '', jc_pmtimestart VARCHAR(20) NOT NULL DEFAULT '',
+  jc_pmtimeend VARCHAR(20) NOT NULL DEFAULT '', PRIMARY KEY (jc_code, jc_ymd, jc_timegubun)
+);
+
+-- basic treatment times
+CREATE TABLE jcbasictime (
+  jc_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, jc_code VARCHAR(20) NOT NULL DEFAULT ''
+);
+
+-- outpatient visits awaiting payment
+CREATE TABLE sd (
+  sd_ymd VARCHAR(20) NOT NULL DEFAULT '', sd_time VARCHAR(20) NOT NULL DEFAULT '',
+  sd_chart VARCHAR(20) NOT NULL DEFAULT '', sd_jinchal VARCHAR(20) NOT NULL DEFAULT '',
+  sd_suname VARCHAR(50) NOT NULL DEFAULT '', sd_weibgu VARCHAR(20) NOT NULL DEFAULT '',
+  sd_sunapkumak DOUBLE NOT NULL DEFAULT 0, sd_boninkumak DOUBLE NOT NULL DEFAULT 0,
+  sd_chongkumak DOUBLE NOT NULL DEFAULT 0, sd_chungkumak DOUBLE NOT NULL DEFAULT 0,
+  sd_bigupkumak DOUBLE NOT NULL DEFAULT 0, sd_sunapchk VARCHAR(20) NOT NULL DEFAULT '',
+  PRIMARY KEY (sd_ymd, sd_time, sd_chart, sd_jinchal)
+);
+
+-- outstanding amounts
+CREATE TABLE misu (
+  ms_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, ms_prevauto DOUBLE NOT NULL DEFAULT 0,
+  KEY ms_prevauto (ms_prevauto)
+);
+
+-- card approvals made in the app
+CREATE TABLE medisunap (
+  mh_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, mh_payid VARCHAR(50) NOT NULL DEFAULT '',
+  mh_chart VARCHAR(20) NOT NULL DEFAULT '', mh_snauto DOUBLE NOT NULL DEFAULT 0,
+  mh_snbauto DOUBLE NOT NULL DEFAULT 0, mh_ymd VARCHAR(20) NOT NULL DEFAULT '',
+  mh_retcd VARCHAR(20) NOT NULL DEFAULT '', mh_aprvno VARCHAR(20) NOT NULL DEFAULT '',
+  mh_aprvymd VARCHAR(20) NOT NULL DEFAULT '', mh_aprvtime VARCHAR(20) NOT NULL DEFAULT '',
+  mh_aprvamt DOUBLE NOT NULL DEFAULT 0, mh_halbu VARCHAR(20) NOT NULL DEFAULT '',
+  mh_acquirecd VARCHAR(20) NOT NULL DEFAULT '', mh_vanretmsg VARCHAR(255) NOT NULL DEFAULT '',
+  mh_dcamt DOUBLE NOT NULL DEFAULT 0, mh_aprvcancel VARCHAR(20) NOT NULL DEFAULT '0',
+  mh_aprvccymd VARCHAR(20) NOT NULL DEFAULT '', KEY mh_payid (mh_payid)
+);
+
+-- certificates; dx lists are CR-separated
+CREATE TABLE cl (
+  cl_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, cl_saup VARCHAR(20) NOT NULL DEFAULT '',
+  cl_form VARCHAR(20) NOT NULL DEFAULT '', cl_num VARCHAR(20) NOT NULL DEFAULT '',
+  cl_chart VARCHAR(20) NOT NULL DEFAULT '', cl_balhang VARCHAR(20) NOT NULL DEFAULT '',
+  cl_doctorname VARCHAR(50) NOT NULL DEFAULT '', cl_meonheo VARCHAR(20) NOT NULL DEFAULT '', cl_dxcd TEXT NOT NULL,
+  cl_dxnm TEXT NOT NULL, cl_opinion TEXT NOT NULL, KEY cl_chart (cl_chart)
+);
+
+-- Medihome URLs to send by SMS (as Timer1_Tick creates it)
+CREATE TABLE MedihomeURL (
+  mdh_auto DOUBLE NOT NULL AUTO_INCREMENT, mdh_yoyangkiho VARCHAR(8) NOT NULL DEFAULT '',
+  mdh_chart VARCHAR(8) NOT NULL DEFAULT '', mdh_ymd VARCHAR(8) NOT NULL DEFAULT '',
+  mdh_send VARCHAR(2) NOT NULL DEFAULT '0', mdh_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  mdh_etc2 VARCHAR(255) NOT NULL DEFAULT '', mdh_etc3 VARCHAR(255) NOT NULL DEFAULT '',
+  mdh_etc4 VARCHAR(255) NOT NULL DEFAULT '', mdh_etc5 VARCHAR(255) NOT NULL DEFAULT '', PRIMARY KEY (mdh_auto),
+  INDEX mdhindex1 (mdh_chart)
+);
+
+-- Medihome notices sent
+CREATE TABLE mhalimresult (
+  mr_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, mr_ymd VARCHAR(20) NOT NULL DEFAULT '',
+  mr_time VARCHAR(20) NOT NULL DEFAULT '', mr_gubun VARCHAR(20) NOT NULL DEFAULT '',
+  mr_chart VARCHAR(20) NOT NULL DEFAULT '', mr_suname VARCHAR(50) NOT NULL DEFAULT '',
+  mr_hp VARCHAR(50) NOT NULL DEFAULT '', mr_jinchal VARCHAR(20) NOT NULL DEFAULT '',
+  mr_sendyn VARCHAR(20) NOT NULL DEFAULT '', mr_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  mr_etc2 VARCHAR(255) NOT NULL DEFAULT '', mr_etc3 VARCHAR(255) NOT NULL DEFAULT ''
+);
+
+-- SMS queue of the clinic (sms_click/sms_center 'N' = still to send)
+CREATE TABLE brsmslist (
+  sms_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, sms_saup VARCHAR(20) NOT NULL DEFAULT '',
+  sms_num VARCHAR(20) NOT NULL DEFAULT '', sms_jogun VARCHAR(20) NOT NULL DEFAULT '',
+  sms_jogun1 VARCHAR(20) NOT NULL DEFAULT '', sms_sendymd VARCHAR(20) NOT NULL DEFAULT '',
+  sms_reserve VARCHAR(20) NOT NULL DEFAULT '', sms_chart VARCHAR(20) NOT NULL DEFAULT '',
+  sms_name VARCHAR(50) NOT NULL DEFAULT '', sms_hptel VARCHAR(50) NOT NULL DEFAULT '',
+  sms_dup DOUBLE NOT NULL DEFAULT 0, sms_msg VARCHAR(2000) NOT NULL DEFAULT '',
+  sms_regymd VARCHAR(20) NOT NULL DEFAULT '', sms_sender VARCHAR(100) NOT NULL DEFAULT '',
+  sms_sendtel VARCHAR(50) NOT NULL DEFAULT '', sms_click VARCHAR(20) NOT NULL DEFAULT '',
+  sms_center VARCHAR(20) NOT NULL DEFAULT ''
+);
+
+-- interim bills of inpatients
+CREATE TABLE snbatch (
+  snb_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, snb_itauto DOUBLE NOT NULL DEFAULT 0,
+  snb_initial VARCHAR(20) NOT NULL DEFAULT '', snb_calculated VARCHAR(20) NOT NULL DEFAULT '',
+  snb_check VARCHAR(20) NOT NULL DEFAULT '', snb_carecheck VARCHAR(20) NOT NULL DEFAULT '',
+  snb_index VARCHAR(20) NOT NULL DEFAULT '', snb_saup VARCHAR(20) NOT NULL DEFAULT '',
+  snb_weibgu VARCHAR(20) NOT NULL DEFAULT '', snb_chart VARCHAR(20) NOT NULL DEFAULT '',
+  snb_yuhyung VARCHAR(20) NOT NULL DEFAULT '', snb_jinchal VARCHAR(20) NOT NULL DEFAULT '',
+  snb_ymd VARCHAR(20) NOT NULL DEFAULT '', snb_ibymd VARCHAR(20) NOT NULL DEFAULT '',
+  snb_jabo VARCHAR(20) NOT NULL DEFAULT '', snb_ym VARCHAR(20) NOT NULL DEFAULT '',
+  snb_fymd VARCHAR(20) NOT NULL DEFAULT '', snb_lymd VARCHAR(20) NOT NULL DEFAULT '',
+  snb_suname VARCHAR(50) NOT NULL DEFAULT '', snb_sex VARCHAR(20) NOT NULL DEFAULT '',
+  snb_age VARCHAR(20) NOT NULL DEFAULT '', snb_bscode VARCHAR(20) NOT NULL DEFAULT '',
+  snb_gonghyu VARCHAR(20) NOT NULL DEFAULT '', snb_kwamok VARCHAR(20) NOT NULL DEFAULT '',
+  snb_drgcode VARCHAR(20) NOT NULL DEFAULT '', snb_jongbl VARCHAR(20) NOT NULL DEFAULT '',
+  snb_ilsu DOUBLE NOT NULL DEFAULT 0, snb_chongkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_chungkumak DOUBLE NOT NULL DEFAULT 0, snb_bonkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_bigupkumak DOUBLE NOT NULL DEFAULT 0, snb_jangkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_jiwonkumak DOUBLE NOT NULL DEFAULT 0, snb_pregkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_pregbigup DOUBLE NOT NULL DEFAULT 0, snb_daebulkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_sangkumak DOUBLE NOT NULL DEFAULT 0, snb_all100 DOUBLE NOT NULL DEFAULT 0, snb_chong DOUBLE NOT NULL DEFAULT 0,
+  snb_bchung DOUBLE NOT NULL DEFAULT 0, snb_achong DOUBLE NOT NULL DEFAULT 0, snb_bchong DOUBLE NOT NULL DEFAULT 0,
+  snb_drugmargin DOUBLE NOT NULL DEFAULT 0, snb_schong DOUBLE NOT NULL DEFAULT 0,
+  snb_bbonkumak DOUBLE NOT NULL DEFAULT 0, snb_duty VARCHAR(20) NOT NULL DEFAULT '',
+  snb_chamgo VARCHAR(255) NOT NULL DEFAULT '', snb_dc VARCHAR(20) NOT NULL DEFAULT '',
+  snb_inuser VARCHAR(50) NOT NULL DEFAULT '', snb_dcuser VARCHAR(50) NOT NULL DEFAULT '',
+  snb_indate VARCHAR(20) NOT NULL DEFAULT '', snb_dcdate VARCHAR(20) NOT NULL DEFAULT '',
+  snb_kind VARCHAR(20) NOT NULL DEFAULT '', snb_engagekumak DOUBLE NOT NULL DEFAULT 0,
+  snb_addkumak DOUBLE NOT NULL DEFAULT 0, snb_calmethod VARCHAR(20) NOT NULL DEFAULT '',
+  snb_calday VARCHAR(20) NOT NULL DEFAULT '', snb_snday VARCHAR(20) NOT NULL DEFAULT '',
+  snb_notcalculate VARCHAR(20) NOT NULL DEFAULT '', snb_addbigup VARCHAR(20) NOT NULL DEFAULT '',
+  snb_carekumak DOUBLE NOT NULL DEFAULT 0, snb_daiperkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_etckumak DOUBLE NOT NULL DEFAULT 0, snb_snkumak DOUBLE NOT NULL DEFAULT 0,
+  snb_restkumak DOUBLE NOT NULL DEFAULT 0, snb_caretotal DOUBLE NOT NULL DEFAULT 0,
+  snb_carerest DOUBLE NOT NULL DEFAULT 0, snb_daiperrest DOUBLE NOT NULL DEFAULT 0,
+  snb_etcrest DOUBLE NOT NULL DEFAULT 0, snb_guardianname VARCHAR(50) NOT NULL DEFAULT '',
+  snb_guardiantel VARCHAR(50) NOT NULL DEFAULT '', snb_guardianname2 VARCHAR(50) NOT NULL DEFAULT '',
+  snb_guardiantel2 VARCHAR(50) NOT NULL DEFAULT '', snb_dcper DOUBLE NOT NULL DEFAULT 0,
+  snb_dcbigupper DOUBLE NOT NULL DEFAULT 0, snb_dckumak DOUBLE NOT NULL DEFAULT 0,
+  snb_dccareper DOUBLE NOT NULL DEFAULT 0, snb_dcdaiperper DOUBLE NOT NULL DEFAULT 0,
+  snb_dcetcper DOUBLE NOT NULL DEFAULT 0, snb_dccarekumak DOUBLE NOT NULL DEFAULT 0,
+  snb_dcdaiperkumak DOUBLE NOT NULL DEFAULT 0, snb_dcetckumak DOUBLE NOT NULL DEFAULT 0,
+  snb_baseengagekumak DOUBLE NOT NULL DEFAULT 0, snb_baseengagedaykumak DOUBLE NOT NULL DEFAULT 0,
+  snb_basecarekumak DOUBLE NOT NULL DEFAULT 0, snb_basecaredaykumak DOUBLE NOT NULL DEFAULT 0,
+  snb_basedaiperkumak DOUBLE NOT NULL DEFAULT 0, snb_basedaiperdaykumak DOUBLE NOT NULL DEFAULT 0,
+  snb_baseetckumak DOUBLE NOT NULL DEFAULT 0, snb_baseetcdaykumak DOUBLE NOT NULL DEFAULT 0,
+  snb_exceptionkumak DOUBLE NOT NULL DEFAULT 0, snb_lastymd VARCHAR(20) NOT NULL DEFAULT '',
+  snb_carelast VARCHAR(20) NOT NULL DEFAULT '', snb_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  snb_etc2 VARCHAR(255) NOT NULL DEFAULT '', snb_etc3 VARCHAR(255) NOT NULL DEFAULT '',
+  snb_etc4 VARCHAR(255) NOT NULL DEFAULT '', snb_etc5 VARCHAR(255) NOT NULL DEFAULT '',
+  snb_notpaykumak DOUBLE NOT NULL DEFAULT 0, snb_etckumak1 DOUBLE NOT NULL DEFAULT 0,
+  snb_etckumak2 DOUBLE NOT NULL DEFAULT 0, snb_etckumak3 DOUBLE NOT NULL DEFAULT 0,
+  snb_etckumak4 DOUBLE NOT NULL DEFAULT 0, snb_etckumak5 DOUBLE NOT NULL DEFAULT 0, KEY snb_chart (snb_chart)
+);
+
+-- interim bill amounts by item (stb_g<x>, stb_g<x>chung, stb_g<x>all, stb_b<x>, stb_s_<x>)
+CREATE TABLE stbatch (
+  stb_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, stb_snbauto DOUBLE NOT NULL DEFAULT 0,
+  stb_bonindex VARCHAR(20) NOT NULL DEFAULT '', stb_ilsu DOUBLE NOT NULL DEFAULT 0,
+  stb_schong DOUBLE NOT NULL DEFAULT 0, stb_chongkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_bonkumak DOUBLE NOT NULL DEFAULT 0, stb_chungkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_bigupkumak DOUBLE NOT NULL DEFAULT 0, stb_jangkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_jiwonkumak DOUBLE NOT NULL DEFAULT 0, stb_allkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_allchongkumak DOUBLE NOT NULL DEFAULT 0, stb_achongkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_bchongkumak DOUBLE NOT NULL DEFAULT 0, stb_bchungkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_pregkumak DOUBLE NOT NULL DEFAULT 0, stb_pregbigup DOUBLE NOT NULL DEFAULT 0,
+  stb_daebulkumak DOUBLE NOT NULL DEFAULT 0, stb_sangkumak DOUBLE NOT NULL DEFAULT 0,
+  stb_drugmargin DOUBLE NOT NULL DEFAULT 0, stb_gjin DOUBLE NOT NULL DEFAULT 0,
+  stb_gjinchung DOUBLE NOT NULL DEFAULT 0, stb_gjinall DOUBLE NOT NULL DEFAULT 0, stb_bjin DOUBLE NOT NULL DEFAULT 0,
+  stb_s_jin DOUBLE NOT NULL DEFAULT 0, stb_gib1 DOUBLE NOT NULL DEFAULT 0, stb_gib1chung DOUBLE NOT NULL DEFAULT 0,
+  stb_gib1all DOUBLE NOT NULL DEFAULT 0, stb_bib1 DOUBLE NOT NULL DEFAULT 0, stb_s_ib1 DOUBLE NOT NULL DEFAULT 0,
+  stb_gib2 DOUBLE NOT NULL DEFAULT 0, stb_gib2chung DOUBLE NOT NULL DEFAULT 0, stb_gib2all DOUBLE NOT NULL DEFAULT 0,
+  stb_bib2 DOUBLE NOT NULL DEFAULT 0, stb_s_ib2 DOUBLE NOT NULL DEFAULT 0, stb_gib DOUBLE NOT NULL DEFAULT 0,
+  stb_gibchung DOUBLE NOT NULL DEFAULT 0, stb_giball DOUBLE NOT NULL DEFAULT 0, stb_bib DOUBLE NOT NULL DEFAULT 0,
+  stb_s_ib DOUBLE NOT NULL DEFAULT 0, stb_gdiet DOUBLE NOT NULL DEFAULT 0, stb_gdietchung DOUBLE NOT NULL DEFAULT 0,
+  stb_gdietall DOUBLE NOT NULL DEFAULT 0, stb_bdiet DOUBLE NOT NULL DEFAULT 0, stb_s_diet DOUBLE NOT NULL DEFAULT 0,
+  stb_gtoyak2 DOUBLE NOT NULL DEFAULT 0, stb_gtoyak2chung DOUBLE NOT NULL DEFAULT 0,
+  stb_gtoyak2all DOUBLE NOT NULL DEFAULT 0, stb_btoyak2 DOUBLE NOT NULL DEFAULT 0,
+  stb_s_toyak2 DOUBLE NOT NULL DEFAULT 0, stb_gtoyak1 DOUBLE NOT NULL DEFAULT 0,
+  stb_gtoyak1chung DOUBLE NOT NULL DEFAULT 0, stb_gtoyak1all DOUBLE NOT NULL DEFAULT 0,
+  stb_btoyak1 DOUBLE NOT NULL DEFAULT 0, stb_s_toyak1 DOUBLE NOT NULL DEFAULT 0,
+  stb_gjusa2 DOUBLE NOT NULL DEFAULT 0, stb_gjusa2chung DOUBLE NOT NULL DEFAULT 0,
+  stb_gjusa2all DOUBLE NOT NULL DEFAULT 0, stb_bjusa2 DOUBLE NOT NULL DEFAULT 0,
+  stb_s_jusa2 DOUBLE NOT NULL DEFAULT 0, stb_gjusa1 DOUBLE NOT NULL DEFAULT 0,
+  stb_gjusa1chung DOUBLE NOT NULL DEFAULT 0, stb_gjusa1all DOUBLE NOT NULL DEFAULT 0,
+  stb_bjusa1 DOUBLE NOT NULL DEFAULT 0, stb_s_jusa1 DOUBLE NOT NULL DEFAULT 0, stb_gmachi DOUBLE NOT NULL DEFAULT 0,
+  stb_gmachichung DOUBLE NOT NULL DEFAULT 0, stb_gmachiall DOUBLE NOT NULL DEFAULT 0,
+  stb_bmachi DOUBLE NOT NULL DEFAULT 0, stb_s_machi DOUBLE NOT NULL DEFAULT 0, stb_gsusul DOUBLE NOT NULL DEFAULT 0,
+  stb_gsusulchung DOUBLE NOT NULL DEFAULT 0, stb_gsusulall DOUBLE NOT NULL DEFAULT 0,
+  stb_bsusul DOUBLE NOT NULL DEFAULT 0, stb_s_susul DOUBLE NOT NULL DEFAULT 0, stb_glab DOUBLE NOT NULL DEFAULT 0,
+  stb_glabchung DOUBLE NOT NULL DEFAULT 0, stb_glaball DOUBLE NOT NULL DEFAULT 0, stb_blab DOUBLE NOT NULL DEFAULT 0,
+  stb_s_lab DOUBLE NOT NULL DEFAULT 0, stb_gxray DOUBLE NOT NULL DEFAULT 0, stb_gxraychung DOUBLE NOT NULL DEFAULT 0,
+  stb_gxrayall DOUBLE NOT NULL DEFAULT 0, stb_bxray DOUBLE NOT NULL DEFAULT 0, stb_s_xray DOUBLE NOT NULL DEFAULT 0,
+  stb_gxraychiryo DOUBLE NOT NULL DEFAULT 0, stb_gxraychiryochung DOUBLE NOT NULL DEFAULT 0,
+  stb_gxraychiryoall DOUBLE NOT NULL DEFAULT 0, stb_bxraychiryo DOUBLE NOT NULL DEFAULT 0,
+  stb_s_xraychiryo DOUBLE NOT NULL DEFAULT 0, stb_gjaeryo DOUBLE NOT NULL DEFAULT 0,
+  stb_gjaeryochung DOUBLE NOT NULL DEFAULT 0, stb_gjaeryoall DOUBLE NOT NULL DEFAULT 0,
+  stb_bjaeryo DOUBLE NOT NULL DEFAULT 0, stb_s_jaeryo DOUBLE NOT NULL DEFAULT 0, stb_gihak DOUBLE NOT NULL DEFAULT 0,
+  stb_gihakchung DOUBLE NOT NULL DEFAULT 0, stb_gihakall DOUBLE NOT NULL DEFAULT 0,
+  stb_bihak DOUBLE NOT NULL DEFAULT 0, stb_s_ihak DOUBLE NOT NULL DEFAULT 0, stb_gjong DOUBLE NOT NULL DEFAULT 0,
+  stb_gjongchung DOUBLE NOT NULL DEFAULT 0, stb_gjongall DOUBLE NOT NULL DEFAULT 0,
+  stb_bjong DOUBLE NOT NULL DEFAULT 0, stb_s_jong DOUBLE NOT NULL DEFAULT 0, stb_gblood DOUBLE NOT NULL DEFAULT 0,
+  stb_gbloodchung DOUBLE NOT NULL DEFAULT 0, stb_gbloodall DOUBLE NOT NULL DEFAULT 0,
+  stb_bblood DOUBLE NOT NULL DEFAULT 0, stb_s_blood DOUBLE NOT NULL DEFAULT 0, stb_gct DOUBLE NOT NULL DEFAULT 0,
+  stb_gctchung DOUBLE NOT NULL DEFAULT 0, stb_gctall DOUBLE NOT NULL DEFAULT 0, stb_bct DOUBLE NOT NULL DEFAULT 0,
+  stb_s_ct DOUBLE NOT NULL DEFAULT 0, stb_gmri DOUBLE NOT NULL DEFAULT 0, stb_gmrichung DOUBLE NOT NULL DEFAULT 0,
+  stb_gmriall DOUBLE NOT NULL DEFAULT 0, stb_bmri DOUBLE NOT NULL DEFAULT 0, stb_s_mri DOUBLE NOT NULL DEFAULT 0,
+  stb_gpet DOUBLE NOT NULL DEFAULT 0, stb_gpetchung DOUBLE NOT NULL DEFAULT 0, stb_gpetall DOUBLE NOT NULL DEFAULT 0,
+  stb_bpet DOUBLE NOT NULL DEFAULT 0, stb_s_pet DOUBLE NOT NULL DEFAULT 0, stb_gsono DOUBLE NOT NULL DEFAULT 0,
+  stb_gsonochung DOUBLE NOT NULL DEFAULT 0, stb_gsonoall DOUBLE NOT NULL DEFAULT 0,
+  stb_bsono DOUBLE NOT NULL DEFAULT 0, stb_s_sono DOUBLE NOT NULL DEFAULT 0, stb_gbo DOUBLE NOT NULL DEFAULT 0,
+  stb_gbochung DOUBLE NOT NULL DEFAULT 0, stb_gboall DOUBLE NOT NULL DEFAULT 0, stb_bbo DOUBLE NOT NULL DEFAULT 0,
+  stb_s_bo DOUBLE NOT NULL DEFAULT 0, stb_gkita DOUBLE NOT NULL DEFAULT 0, stb_gkitachung DOUBLE NOT NULL DEFAULT 0,
+  stb_gkitaall DOUBLE NOT NULL DEFAULT 0, stb_bkita DOUBLE NOT NULL DEFAULT 0, stb_s_kita DOUBLE NOT NULL DEFAULT 0,
+  stb_gldrg DOUBLE NOT NULL DEFAULT 0, stb_gldrgchung DOUBLE NOT NULL DEFAULT 0,
+  stb_gldrgall DOUBLE NOT NULL DEFAULT 0, stb_bldrg DOUBLE NOT NULL DEFAULT 0, stb_s_ldrg DOUBLE NOT NULL DEFAULT 0,
+  stb_ghansisul DOUBLE NOT NULL DEFAULT 0, stb_ghansisulchung DOUBLE NOT NULL DEFAULT 0,
+  stb_ghansisulall DOUBLE NOT NULL DEFAULT 0, stb_bhansisul DOUBLE NOT NULL DEFAULT 0,
+  stb_s_hansisul DOUBLE NOT NULL DEFAULT 0, stb_ghanmulri DOUBLE NOT NULL DEFAULT 0,
+  stb_ghanmulrichung DOUBLE NOT NULL DEFAULT 0, stb_ghanmulriall DOUBLE NOT NULL DEFAULT 0,
+  stb_bhanmulri DOUBLE NOT NULL DEFAULT 0, stb_s_hanmulri DOUBLE NOT NULL DEFAULT 0,
+  stb_ghanchupyak DOUBLE NOT NULL DEFAULT 0, stb_ghanchupyakchung DOUBLE NOT NULL DEFAULT 0,
+  stb_ghanchupyakall DOUBLE NOT NULL DEFAULT 0, stb_bhanchupyak DOUBLE NOT NULL DEFAULT 0,
+  stb_s_hanchupyak DOUBLE NOT NULL DEFAULT 0, stb_gbelow DOUBLE NOT NULL DEFAULT 0,
+  stb_gbelowchung DOUBLE NOT NULL DEFAULT 0, stb_gbelowall DOUBLE NOT NULL DEFAULT 0,
+  stb_bbelow DOUBLE NOT NULL DEFAULT 0, stb_s_below DOUBLE NOT NULL DEFAULT 0, stb_gnp DOUBLE NOT NULL DEFAULT 0,
+  stb_gnpchung DOUBLE NOT NULL DEFAULT 0, stb_gnpall DOUBLE NOT NULL DEFAULT 0, stb_bnp DOUBLE NOT NULL DEFAULT 0,
+  stb_s_np DOUBLE NOT NULL DEFAULT 0, stb_gldrgchong DOUBLE NOT NULL DEFAULT 0,
+  stb_gldrgchongchung DOUBLE NOT NULL DEFAULT 0, stb_gldrgchongall DOUBLE NOT NULL DEFAULT 0,
+  stb_bldrgchong DOUBLE NOT NULL DEFAULT 0, stb_s_ldrgchong DOUBLE NOT NULL DEFAULT 0,
+  stb_gwdrg DOUBLE NOT NULL DEFAULT 0, stb_gwdrgchung DOUBLE NOT NULL DEFAULT 0,
+  stb_gwdrgall DOUBLE NOT NULL DEFAULT 0, stb_bwdrg DOUBLE NOT NULL DEFAULT 0, stb_s_wdrg DOUBLE NOT NULL DEFAULT 0,
+  stb_gdrg DOUBLE NOT NULL DEFAULT 0, stb_gdrgchung DOUBLE NOT NULL DEFAULT 0, stb_gdrgall DOUBLE NOT NULL DEFAULT 0,
+  stb_bdrg DOUBLE NOT NULL DEFAULT 0, stb_s_drg DOUBLE NOT NULL DEFAULT 0, stb_gchong DOUBLE NOT NULL DEFAULT 0,
+  stb_gchongchung DOUBLE NOT NULL DEFAULT 0, stb_gchongall DOUBLE NOT NULL DEFAULT 0,
+  stb_bchong DOUBLE NOT NULL DEFAULT 0, stb_s_chong DOUBLE NOT NULL DEFAULT 0, KEY stb_snbauto (stb_snbauto)
+);
+
+-- interim bill lines
+CREATE TABLE slbatch (
+  slb_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, slb_snbauto DOUBLE NOT NULL DEFAULT 0,
+  slb_seq DOUBLE NOT NULL DEFAULT 0, slb_yscode VARCHAR(20) NOT NULL DEFAULT '',
+  slb_ycode VARCHAR(20) NOT NULL DEFAULT '', slb_ysmyung VARCHAR(255) NOT NULL DEFAULT '',
+  slb_yakgu VARCHAR(20) NOT NULL DEFAULT '', slb_hcode VARCHAR(20) NOT NULL DEFAULT '',
+  slb_mcode VARCHAR(20) NOT NULL DEFAULT '', slb_gasan VARCHAR(20) NOT NULL DEFAULT '',
+  slb_ysgu VARCHAR(20) NOT NULL DEFAULT '', slb_gu VARCHAR(20) NOT NULL DEFAULT '',
+  slb_wecode VARCHAR(20) NOT NULL DEFAULT '', slb_ilto DOUBLE NOT NULL DEFAULT 0,
+  slb_haesu DOUBLE NOT NULL DEFAULT 0, slb_chongto DOUBLE NOT NULL DEFAULT 0, slb_htoyak DOUBLE NOT NULL DEFAULT 0,
+  slb_danga DOUBLE NOT NULL DEFAULT 0, slb_kumak DOUBLE NOT NULL DEFAULT 0, slb_mdanga DOUBLE NOT NULL DEFAULT 0,
+  slb_cdanga DOUBLE NOT NULL DEFAULT 0, slb_drugmargin DOUBLE NOT NULL DEFAULT 0,
+  slb_addcode VARCHAR(20) NOT NULL DEFAULT '', slb_bonkumak DOUBLE NOT NULL DEFAULT 0,
+  slb_chungkumak DOUBLE NOT NULL DEFAULT 0, slb_allkumak DOUBLE NOT NULL DEFAULT 0,
+  slb_selectkumak DOUBLE NOT NULL DEFAULT 0, slb_bigupkumak DOUBLE NOT NULL DEFAULT 0,
+  slb_fymd VARCHAR(20) NOT NULL DEFAULT '', slb_lymd VARCHAR(20) NOT NULL DEFAULT '',
+  slb_dpgubun VARCHAR(20) NOT NULL DEFAULT '', slb_dpcode VARCHAR(20) NOT NULL DEFAULT '',
+  slb_dpyoyangkiho VARCHAR(20) NOT NULL DEFAULT '', slb_ohcode VARCHAR(20) NOT NULL DEFAULT '',
+  slb_omcode VARCHAR(20) NOT NULL DEFAULT '', slb_saup VARCHAR(20) NOT NULL DEFAULT '',
+  slb_hanbang VARCHAR(20) NOT NULL DEFAULT '', KEY slb_snbauto (slb_snbauto)
+);
+
+-- payments on interim bills
+CREATE TABLE snbatchlist (
+  snbl_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, snbl_snbauto DOUBLE NOT NULL DEFAULT 0,
+  snbl_section VARCHAR(20) NOT NULL DEFAULT '', snbl_seq DOUBLE NOT NULL DEFAULT 0,
+  snbl_snauto DOUBLE NOT NULL DEFAULT 0, snbl_snymd VARCHAR(20) NOT NULL DEFAULT '',
+  snbl_check VARCHAR(20) NOT NULL DEFAULT '', snbl_sunapgu VARCHAR(20) NOT NULL DEFAULT '',
+  snbl_tongyn VARCHAR(20) NOT NULL DEFAULT '', snbl_cashkumak DOUBLE NOT NULL DEFAULT 0,
+  snbl_cardkumak DOUBLE NOT NULL DEFAULT 0, snbl_cashyongkumak DOUBLE NOT NULL DEFAULT 0,
+  snbl_dckumak DOUBLE NOT NULL DEFAULT 0, snbl_misukumak DOUBLE NOT NULL DEFAULT 0,
+  snbl_restkumak DOUBLE NOT NULL DEFAULT 0, snbl_depositkumak DOUBLE NOT NULL DEFAULT 0,
+  snbl_depositrest DOUBLE NOT NULL DEFAULT 0, snbl_sdckumak DOUBLE NOT NULL DEFAULT 0,
+  snbl_dc VARCHAR(20) NOT NULL DEFAULT '', snbl_inuser VARCHAR(50) NOT NULL DEFAULT '',
+  snbl_dcuser VARCHAR(50) NOT NULL DEFAULT '', snbl_indate VARCHAR(20) NOT NULL DEFAULT '',
+  snbl_dcdate VARCHAR(20) NOT NULL DEFAULT '', snbl_etc1 VARCHAR(255) NOT NULL DEFAULT '',
+  snbl_etc2 VARCHAR(255) NOT NULL DEFAULT '', snbl_etc3 VARCHAR(255) NOT NULL DEFAULT '',
+  snbl_etc4 VARCHAR(255) NOT NULL DEFAULT '', snbl_etc5 VARCHAR(255) NOT NULL DEFAULT '',
+  KEY snbl_snbauto (snbl_snbauto)
+);
+
+-- deposits (section '0') and their use (section '1')
+CREATE TABLE snbatchmoney (
+  snbm_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, snbm_section VARCHAR(20) NOT NULL DEFAULT '',
+  snbm_kind VARCHAR(20) NOT NULL DEFAULT '', snbm_itauto DOUBLE NOT NULL DEFAULT 0,
+  snbm_chart VARCHAR(20) NOT NULL DEFAULT '', snbm_snbmauto DOUBLE NOT NULL DEFAULT 0,
+  snbm_seq DOUBLE NOT NULL DEFAULT 0, snbm_snblauto DOUBLE NOT NULL DEFAULT 0,
+  snbm_ymd VARCHAR(20) NOT NULL DEFAULT '', snbm_check VARCHAR(20) NOT NULL DEFAULT '',
+  snbm_depositkumak DOUBLE NOT NULL DEFAULT 0, snbm_depositrest DOUBLE NOT NULL DEFAULT 0,
+  snbm_name VARCHAR(50) NOT NULL DEFAULT '', snbm_dc VARCHAR(20) NOT NULL DEFAULT '',
+  snbm_inuser VARCHAR(50) NOT NULL DEFAULT '', snbm_dcuser VARCHAR(50) NOT NULL DEFAULT '',
+  snbm_indate VARCHAR(20) NOT NULL DEFAULT '', snbm_dcdate VARCHAR(20) NOT NULL DEFAULT '',
+  snbm_etc1 VARCHAR(255) NOT NULL DEFAULT '', snbm_etc2 VARCHAR(255) NOT NULL DEFAULT '',
+  snbm_etc3 VARCHAR(255) NOT NULL DEFAULT '', snbm_etc4 VARCHAR(255) NOT NULL DEFAULT '',
+  snbm_etc5 VARCHAR(255) NOT NULL DEFAULT '', KEY snbm_chart (snbm_chart)
+);
+
+USE cstmpl;
+
+-- template of the receipt year tables cs2002.sn<yyyy>
+CREATE TABLE sn (
+  sn_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, sn_saup VARCHAR(20) NOT NULL DEFAULT '',
+  sn_weibgu VARCHAR(20) NOT NULL DEFAULT '', sn_chart VARCHAR(20) NOT NULL DEFAULT '',
+  sn_suname VARCHAR(50) NOT NULL DEFAULT '', sn_yuhyung VARCHAR(20) NOT NULL DEFAULT '',
+  sn_jinchal VARCHAR(20) NOT NULL DEFAULT '', sn_jongbl VARCHAR(20) NOT NULL DEFAULT '',
+  sn_bscode VARCHAR(20) NOT NULL DEFAULT '', sn_number DOUBLE NOT NULL DEFAULT 0,
+  sn_ymd VARCHAR(20) NOT NULL DEFAULT '', sn_time VARCHAR(20) NOT NULL DEFAULT '',
+  sn_jymd VARCHAR(20) NOT NULL DEFAULT '', sn_jauto DOUBLE NOT NULL DEFAULT 0,
+  sn_fymd VARCHAR(20) NOT NULL DEFAULT '', sn_lymd VARCHAR(20) NOT NULL DEFAULT '',
+  sn_sunapgu VARCHAR(20) NOT NULL DEFAULT '', sn_magamgu VARCHAR(20) NOT NULL DEFAULT '',
+  sn_chongkumak DOUBLE NOT NULL DEFAULT 0, sn_chungkumak DOUBLE NOT NULL DEFAULT 0,
+  sn_boninkumak DOUBLE NOT NULL DEFAULT 0, sn_bigupkumak DOUBLE NOT NULL DEFAULT 0,
+  sn_cash DOUBLE NOT NULL DEFAULT 0, sn_card DOUBLE NOT NULL DEFAULT 0, sn_cashyongkumak DOUBLE NOT NULL DEFAULT 0,
+  sn_kicash DOUBLE NOT NULL DEFAULT 0, sn_kicard DOUBLE NOT NULL DEFAULT 0, sn_kicashyong DOUBLE NOT NULL DEFAULT 0,
+  sn_dckumak DOUBLE NOT NULL DEFAULT 0, sn_dcsayu VARCHAR(255) NOT NULL DEFAULT '',
+  sn_misukumak DOUBLE NOT NULL DEFAULT 0, sn_misusayu VARCHAR(255) NOT NULL DEFAULT '',
+  sn_hbymd VARCHAR(20) NOT NULL DEFAULT '', sn_user VARCHAR(50) NOT NULL DEFAULT '',
+  sn_comname VARCHAR(50) NOT NULL DEFAULT '', sn_etc7 VARCHAR(20) NOT NULL DEFAULT '', KEY sn_chart (sn_chart)
+);
+
+-- template of st<yyyy>: a receipt's amounts by item (st_g<x>, st_g<x>chung, st_g<x>all, st_b<x>, st_s_<x>)
+CREATE TABLE st (
+  st_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, st_snauto DOUBLE NOT NULL DEFAULT 0,
+  st_sanghan DOUBLE NOT NULL DEFAULT 0, st_gjin DOUBLE NOT NULL DEFAULT 0, st_gjinchung DOUBLE NOT NULL DEFAULT 0,
+  st_gjinall DOUBLE NOT NULL DEFAULT 0, st_bjin DOUBLE NOT NULL DEFAULT 0, st_s_jin DOUBLE NOT NULL DEFAULT 0,
+  st_gib1 DOUBLE NOT NULL DEFAULT 0, st_gib1chung DOUBLE NOT NULL DEFAULT 0, st_gib1all DOUBLE NOT NULL DEFAULT 0,
+  st_bib1 DOUBLE NOT NULL DEFAULT 0, st_s_ib1 DOUBLE NOT NULL DEFAULT 0, st_gib2 DOUBLE NOT NULL DEFAULT 0,
+  st_gib2chung DOUBLE NOT NULL DEFAULT 0, st_gib2all DOUBLE NOT NULL DEFAULT 0, st_bib2 DOUBLE NOT NULL DEFAULT 0,
+  st_s_ib2 DOUBLE NOT NULL DEFAULT 0, st_gib DOUBLE NOT NULL DEFAULT 0, st_gibchung DOUBLE NOT NULL DEFAULT 0,
+  st_giball DOUBLE NOT NULL DEFAULT 0, st_bib DOUBLE NOT NULL DEFAULT 0, st_s_ib DOUBLE NOT NULL DEFAULT 0,
+  st_gdiet DOUBLE NOT NULL DEFAULT 0, st_gdietchung DOUBLE NOT NULL DEFAULT 0, st_gdietall DOUBLE NOT NULL DEFAULT 0,
+  st_bdiet DOUBLE NOT NULL DEFAULT 0, st_s_diet DOUBLE NOT NULL DEFAULT 0, st_gtoyak2 DOUBLE NOT NULL DEFAULT 0,
+  st_gtoyak2chung DOUBLE NOT NULL DEFAULT 0, st_gtoyak2all DOUBLE NOT NULL DEFAULT 0,
+  st_btoyak2 DOUBLE NOT NULL DEFAULT 0, st_s_toyak2 DOUBLE NOT NULL DEFAULT 0, st_gtoyak1 DOUBLE NOT NULL DEFAULT 0,
+  st_gtoyak1chung DOUBLE NOT NULL DEFAULT 0, st_gtoyak1all DOUBLE NOT NULL DEFAULT 0,
+  st_btoyak1 DOUBLE NOT NULL DEFAULT 0, st_s_toyak1 DOUBLE NOT NULL DEFAULT 0, st_gjusa2 DOUBLE NOT NULL DEFAULT 0,
+  st_gjusa2chung DOUBLE NOT NULL DEFAULT 0, st_gjusa2all DOUBLE NOT NULL DEFAULT 0,
+  st_bjusa2 DOUBLE NOT NULL DEFAULT 0, st_s_jusa2 DOUBLE NOT NULL DEFAULT 0, st_gjusa1 DOUBLE NOT NULL DEFAULT 0,
+  st_gjusa1chung DOUBLE NOT NULL DEFAULT 0, st_gjusa1all DOUBLE NOT NULL DEFAULT 0,
+  st_bjusa1 DOUBLE NOT NULL DEFAULT 0, st_s_jusa1 DOUBLE NOT NULL DEFAULT 0, st_gmachi DOUBLE NOT NULL DEFAULT 0,
+  st_gmachichung DOUBLE NOT NULL DEFAULT 0, st_gmachiall DOUBLE NOT NULL DEFAULT 0,
+  st_bmachi DOUBLE NOT NULL DEFAULT 0, st_s_machi DOUBLE NOT NULL DEFAULT 0, st_gsusul DOUBLE NOT NULL DEFAULT 0,
+  st_gsusulchung DOUBLE NOT NULL DEFAULT 0, st_gsusulall DOUBLE NOT NULL DEFAULT 0,
+  st_bsusul DOUBLE NOT NULL DEFAULT 0, st_s_susul DOUBLE NOT NULL DEFAULT 0, st_glab DOUBLE NOT NULL DEFAULT 0,
+  st_glabchung DOUBLE NOT NULL DEFAULT 0, st_glaball DOUBLE NOT NULL DEFAULT 0, st_blab DOUBLE NOT NULL DEFAULT 0,
+  st_s_lab DOUBLE NOT NULL DEFAULT 0, st_gxray DOUBLE NOT NULL DEFAULT 0, st_gxraychung DOUBLE NOT NULL DEFAULT 0,
+  st_gxrayall DOUBLE NOT NULL DEFAULT 0, st_bxray DOUBLE NOT NULL DEFAULT 0, st_s_xray DOUBLE NOT NULL DEFAULT 0,
+  st_gxraychiryo DOUBLE NOT NULL DEFAULT 0, st_gxraychiryochung DOUBLE NOT NULL DEFAULT 0,
+  st_gxraychiryoall DOUBLE NOT NULL DEFAULT 0, st_bxraychiryo DOUBLE NOT NULL DEFAULT 0,
+  st_s_xraychiryo DOUBLE NOT NULL DEFAULT 0, st_gjaeryo DOUBLE NOT NULL DEFAULT 0,
+  st_gjaeryochung DOUBLE NOT NULL DEFAULT 0, st_gjaeryoall DOUBLE NOT NULL DEFAULT 0,
+  st_bjaeryo DOUBLE NOT NULL DEFAULT 0, st_s_jaeryo DOUBLE NOT NULL DEFAULT 0, st_gihak DOUBLE NOT NULL DEFAULT 0,
+  st_gihakchung DOUBLE NOT NULL DEFAULT 0, st_gihakall DOUBLE NOT NULL DEFAULT 0, st_bihak DOUBLE NOT NULL DEFAULT 0,
+  st_s_ihak DOUBLE NOT NULL DEFAULT 0, st_gjong DOUBLE NOT NULL DEFAULT 0, st_gjongchung DOUBLE NOT NULL DEFAULT 0,
+  st_gjongall DOUBLE NOT NULL DEFAULT 0, st_bjong DOUBLE NOT NULL DEFAULT 0, st_s_jong DOUBLE NOT NULL DEFAULT 0,
+  st_gblood DOUBLE NOT NULL DEFAULT 0, st_gbloodchung DOUBLE NOT NULL DEFAULT 0,
+  st_gbloodall DOUBLE NOT NULL DEFAULT 0, st_bblood DOUBLE NOT NULL DEFAULT 0, st_s_blood DOUBLE NOT NULL DEFAULT 0,
+  st_gct DOUBLE NOT NULL DEFAULT 0, st_gctchung DOUBLE NOT NULL DEFAULT 0, st_gctall DOUBLE NOT NULL DEFAULT 0,
+  st_bct DOUBLE NOT NULL DEFAULT 0, st_s_ct DOUBLE NOT NULL DEFAULT 0, st_gmri DOUBLE NOT NULL DEFAULT 0,
+  st_gmrichung DOUBLE NOT NULL DEFAULT 0, st_gmriall DOUBLE NOT NULL DEFAULT 0, st_bmri DOUBLE NOT NULL DEFAULT 0,
+  st_s_mri DOUBLE NOT NULL DEFAULT 0, st_gpet DOUBLE NOT NULL DEFAULT 0, st_gpetchung DOUBLE NOT NULL DEFAULT 0,
+  st_gpetall DOUBLE NOT NULL DEFAULT 0, st_bpet DOUBLE NOT NULL DEFAULT 0, st_s_pet DOUBLE NOT NULL DEFAULT 0,
+  st_gsono DOUBLE NOT NULL DEFAULT 0, st_gsonochung DOUBLE NOT NULL DEFAULT 0, st_gsonoall DOUBLE NOT NULL DEFAULT 0,
+  st_bsono DOUBLE NOT NULL DEFAULT 0, st_s_sono DOUBLE NOT NULL DEFAULT 0, st_gbo DOUBLE NOT NULL DEFAULT 0,
+  st_gbochung DOUBLE NOT NULL DEFAULT 0, st_gboall DOUBLE NOT NULL DEFAULT 0, st_bbo DOUBLE NOT NULL DEFAULT 0,
+  st_s_bo DOUBLE NOT NULL DEFAULT 0, st_gkita DOUBLE NOT NULL DEFAULT 0, st_gkitachung DOUBLE NOT NULL DEFAULT 0,
+  st_gkitaall DOUBLE NOT NULL DEFAULT 0, st_bkita DOUBLE NOT NULL DEFAULT 0, st_s_kita DOUBLE NOT NULL DEFAULT 0,
+  st_gldrg DOUBLE NOT NULL DEFAULT 0, st_gldrgchung DOUBLE NOT NULL DEFAULT 0, st_gldrgall DOUBLE NOT NULL DEFAULT 0,
+  st_bldrg DOUBLE NOT NULL DEFAULT 0, st_s_ldrg DOUBLE NOT NULL DEFAULT 0, st_ghansisul DOUBLE NOT NULL DEFAULT 0,
+  st_ghansisulchung DOUBLE NOT NULL DEFAULT 0, st_ghansisulall DOUBLE NOT NULL DEFAULT 0,
+  st_bhansisul DOUBLE NOT NULL DEFAULT 0, st_s_hansisul DOUBLE NOT NULL DEFAULT 0,
+  st_ghanmulri DOUBLE NOT NULL DEFAULT 0, st_ghanmulrichung DOUBLE NOT NULL DEFAULT 0,
+  st_ghanmulriall DOUBLE NOT NULL DEFAULT 0, st_bhanmulri DOUBLE NOT NULL DEFAULT 0,
+  st_s_hanmulri DOUBLE NOT NULL DEFAULT 0, st_ghanchupyak DOUBLE NOT NULL DEFAULT 0,
+  st_ghanchupyakchung DOUBLE NOT NULL DEFAULT 0, st_ghanchupyakall DOUBLE NOT NULL DEFAULT 0,
+  st_bhanchupyak DOUBLE NOT NULL DEFAULT 0, st_s_hanchupyak DOUBLE NOT NULL DEFAULT 0,
+  st_gbelow DOUBLE NOT NULL DEFAULT 0, st_gbelowchung DOUBLE NOT NULL DEFAULT 0,
+  st_gbelowall DOUBLE NOT NULL DEFAULT 0, st_bbelow DOUBLE NOT NULL DEFAULT 0, st_s_below DOUBLE NOT NULL DEFAULT 0,
+  st_gnp DOUBLE NOT NULL DEFAULT 0, st_gnpchung DOUBLE NOT NULL DEFAULT 0, st_gnpall DOUBLE NOT NULL DEFAULT 0,
+  st_bnp DOUBLE NOT NULL DEFAULT 0, st_s_np DOUBLE NOT NULL DEFAULT 0, st_gldrgchong DOUBLE NOT NULL DEFAULT 0,
+  st_gldrgchongchung DOUBLE NOT NULL DEFAULT 0, st_gldrgchongall DOUBLE NOT NULL DEFAULT 0,
+  st_bldrgchong DOUBLE NOT NULL DEFAULT 0, st_s_ldrgchong DOUBLE NOT NULL DEFAULT 0,
+  st_gwdrg DOUBLE NOT NULL DEFAULT 0, st_gwdrgchung DOUBLE NOT NULL DEFAULT 0, st_gwdrgall DOUBLE NOT NULL DEFAULT 0,
+  st_bwdrg DOUBLE NOT NULL DEFAULT 0, st_s_wdrg DOUBLE NOT NULL DEFAULT 0, st_gdrg DOUBLE NOT NULL DEFAULT 0,
+  st_gdrgchung DOUBLE NOT NULL DEFAULT 0, st_gdrgall DOUBLE NOT NULL DEFAULT 0, st_bdrg DOUBLE NOT NULL DEFAULT 0,
+  st_s_drg DOUBLE NOT NULL DEFAULT 0, st_gchong DOUBLE NOT NULL DEFAULT 0, st_gchongchung DOUBLE NOT NULL DEFAULT 0,
+  st_gchongall DOUBLE NOT NULL DEFAULT 0, st_bchong DOUBLE NOT NULL DEFAULT 0, st_s_chong DOUBLE NOT NULL DEFAULT 0,
+  KEY st_snauto (st_snauto)
+);
+
+-- template of sl<yyyy>: a receipt's lines
+CREATE TABLE sl (
+  sl_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, sl_snauto DOUBLE NOT NULL DEFAULT 0,
+  sl_seq DOUBLE NOT NULL DEFAULT 0, sl_yscode VARCHAR(20) NOT NULL DEFAULT '',
+  sl_ycode VARCHAR(20) NOT NULL DEFAULT '', sl_ysmyung VARCHAR(255) NOT NULL DEFAULT '',
+  sl_yakgu VARCHAR(20) NOT NULL DEFAULT '', sl_hcode VARCHAR(20) NOT NULL DEFAULT '',
+  sl_mcode VARCHAR(20) NOT NULL DEFAULT '', sl_gasan VARCHAR(20) NOT NULL DEFAULT '',
+  sl_ysgu VARCHAR(20) NOT NULL DEFAULT '', sl_gu VARCHAR(20) NOT NULL DEFAULT '',
+  sl_wecode VARCHAR(20) NOT NULL DEFAULT '', sl_ilto DOUBLE NOT NULL DEFAULT 0, sl_haesu DOUBLE NOT NULL DEFAULT 0,
+  sl_chongto DOUBLE NOT NULL DEFAULT 0, sl_htoyak DOUBLE NOT NULL DEFAULT 0, sl_danga DOUBLE NOT NULL DEFAULT 0,
+  sl_kumak DOUBLE NOT NULL DEFAULT 0, sl_bonkumak DOUBLE NOT NULL DEFAULT 0, sl_chungkumak DOUBLE NOT NULL DEFAULT 0,
+  sl_allkumak DOUBLE NOT NULL DEFAULT 0, sl_selectkumak DOUBLE NOT NULL DEFAULT 0,
+  sl_bigupkumak DOUBLE NOT NULL DEFAULT 0, sl_fymd VARCHAR(20) NOT NULL DEFAULT '',
+  sl_lymd VARCHAR(20) NOT NULL DEFAULT '', sl_ohcode VARCHAR(20) NOT NULL DEFAULT '',
+  sl_omcode VARCHAR(20) NOT NULL DEFAULT '', KEY sl_snauto (sl_snauto)
+);
+
+-- template of the monthly treatment tables jinryo<saup>.jr<yyyyMM>
+CREATE TABLE jr (
+  jr_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, jr_saup VARCHAR(20) NOT NULL DEFAULT '',
+  jr_ymd VARCHAR(20) NOT NULL DEFAULT '', jr_chart VARCHAR(20) NOT NULL DEFAULT '',
+  jr_suname VARCHAR(50) NOT NULL DEFAULT '', jr_yuhyung VARCHAR(20) NOT NULL DEFAULT '',
+  jr_weibgu VARCHAR(20) NOT NULL DEFAULT '', jr_jongbl VARCHAR(20) NOT NULL DEFAULT '',
+  jr_gongsang VARCHAR(20) NOT NULL DEFAULT '', jr_jinchal VARCHAR(20) NOT NULL DEFAULT '',
+  jr_birthday VARCHAR(20) NOT NULL DEFAULT '', jr_sex VARCHAR(20) NOT NULL DEFAULT '',
+  jr_skcode VARCHAR(20) NOT NULL DEFAULT '', KEY jr_chart (jr_chart, jr_ymd)
+);
+
+-- template of brsmslist
+CREATE TABLE cstmpl.brsmslist LIKE cs2002.brsmslist;
+
+USE cpm;
+
+-- central SMS list (REPLACE in MHSMSSend_Click)
+CREATE TABLE smslist (
+  sms_auto INT NOT NULL AUTO_INCREMENT PRIMARY KEY, sms_saupno VARCHAR(20) NOT NULL DEFAULT '',
+  sms_daepyo VARCHAR(50) NOT NULL DEFAULT '', sms_sangho VARCHAR(100) NOT NULL DEFAULT '',
+  sms_yoyangno VARCHAR(20) NOT NULL DEFAULT '', sms_branchno VARCHAR(20) NOT NULL DEFAULT '',
+  sms_sendymd VARCHAR(20) NOT NULL DEFAULT '', sms_reserve VARCHAR(20) NOT NULL DEFAULT '',
+  sms_chart VARCHAR(20) NOT NULL DEFAULT '', sms_name VARCHAR(50) NOT NULL DEFAULT '',
+  sms_hptel VARCHAR(50) NOT NULL DEFAULT '', sms_dup DOUBLE NOT NULL DEFAULT 0,
+  sms_msg VARCHAR(2000) NOT NULL DEFAULT '', sms_regymd VARCHAR(20) NOT NULL DEFAULT '',
+  sms_sender VARCHAR(100) NOT NULL DEFAULT '', sms_sendtel VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+-- accounts of the program (csuser) and of the central SMS connection (root over TCP)
+CREATE USER IF NOT EXISTS 'csuser'@'127.0.0.1' IDENTIFIED BY '<DB_PASSWORD>';
+CREATE USER IF NOT EXISTS 'root'@'127.0.0.1' IDENTIFIED BY '<DB_PASSWORD>';
+GRANT ALL ON *.* TO 'csuser'@'127.0.0.1';
+GRANT ALL ON *.* TO 'root'@'127.0.0.1';
