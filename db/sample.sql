@@ -67,7 +67,13 @@ REPLACE INTO sl2026 (sl_auto, sl_snauto, sl_seq, sl_yscode, sl_ycode, sl_ysmyung
   (3, 2, 1, 'AA254', 'AA254', '재진진찰료', '1', '01', '01', '1', 1, 1, 1, 17000, 17000, 5100, 11900, '20260820', '20260820', '01', '01'),
   (4, 2, 2, 'G2101', 'G2101', '흉부 단순촬영', '1', '10', '01', '1', 1, 1, 1, 43000, 43000, 12900, 30100, '20260820', '20260820', '10', '01');
 
--- treatments of December 2026 (jinryo01)
+-- treatments of the receipts' visits (March and August 2026) and of December 2026 (jinryo01)
+CREATE TABLE IF NOT EXISTS jinryo01.jr202603 LIKE cstmpl.jr;
+REPLACE INTO jinryo01.jr202603 (jr_auto, jr_saup, jr_ymd, jr_chart, jr_suname, jr_yuhyung, jr_weibgu, jr_jinchal, jr_birthday, jr_sex, jr_skcode) VALUES
+  (1, '01', '20260315', '00000001', '홍길동', '04', '2', '01', '19800101', 'M', 'J00');
+CREATE TABLE IF NOT EXISTS jinryo01.jr202608 LIKE cstmpl.jr;
+REPLACE INTO jinryo01.jr202608 (jr_auto, jr_saup, jr_ymd, jr_chart, jr_suname, jr_yuhyung, jr_weibgu, jr_gongsang, jr_jinchal, jr_birthday, jr_sex, jr_skcode) VALUES
+  (1, '01', '20260820', '00000001', '홍길동', '04', '2', '1', '02', '19800101', 'M', 'S934');
 CREATE TABLE IF NOT EXISTS jinryo01.jr202612 LIKE cstmpl.jr;
 REPLACE INTO jinryo01.jr202612 (jr_auto, jr_saup, jr_ymd, jr_chart, jr_suname, jr_yuhyung, jr_weibgu, jr_jongbl, jr_gongsang, jr_jinchal, jr_birthday, jr_sex, jr_skcode) VALUES
   (1, '01', '20261205', '00000001', '홍길동', '04', '2', '', '', '02', '19800101', 'M', 'M545'),
