@@ -2,7 +2,7 @@
 # mileRio under Mono: build everything, then start the tray program (default) or run all tests.
 #   bash run.sh        installs what is missing, starts MariaDB (schema and sample on first start),
 #                      the stand-ins, a display with a system tray, and the program
-#   bash run.sh test   the same preparation with a fresh database, then every test
+#   bash run.sh test   the same preparation, then every test (each reloads the sample database)
 set -e
 cd "$(dirname "$0")"
 ROOT=$PWD
@@ -16,6 +16,8 @@ command -v Xvfb >/dev/null || missing+=(xvfb)
 command -v trayer >/dev/null || missing+=(trayer)
 command -v gcc >/dev/null || missing+=(gcc libc6-dev)
 command -v curl >/dev/null || missing+=(curl)
+command -v xdotool >/dev/null || missing+=(xdotool)
+fc-list 2>/dev/null | grep -qi nanum || missing+=(fonts-nanum)
 if [ ${#missing[@]} -gt 0 ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq "${missing[@]}" >/dev/null
 fi
@@ -33,7 +35,7 @@ if ! mysqladmin -uroot ping >/dev/null 2>&1; then
   (mysqld_safe --sql-mode='' --extra-port=3108 --skip-name-resolve >/dev/null 2>&1 &)
   for _ in $(seq 60); do mysqladmin -uroot ping >/dev/null 2>&1 && break; sleep 1; done
 fi
-if [ "$1" = test ] || ! mysql -uroot -e 'USE cs2002' 2>/dev/null; then
+if ! mysql -uroot -e 'USE cs2002' 2>/dev/null; then
   mysql -uroot < db/schema.sql && mysql -uroot < db/sample.sql
 fi
 
