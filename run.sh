@@ -8,6 +8,8 @@ cd "$(dirname "$0")"
 ROOT=$PWD
 BIN=$ROOT/src/bin/Debug/net48
 export PATH=$ROOT/stubs:$BIN/MEDIHOME:$PATH LD_LIBRARY_PATH=$ROOT/stubs MONO_IOMAP=all
+# Mono's named mutexes do not reach other processes, so this lock keeps to one running copy.
+if [ "$1" != test ] && ! flock -n /tmp/mileRio.lock true; then echo "mileRio is already running."; exit 1; fi
 
 missing=()
 command -v mono >/dev/null || missing+=(mono-complete)
@@ -62,6 +64,5 @@ mkdir -p ~/.mono/registry/CurrentUser/software/microsoft/windows/currentversion/
 if [ "$1" = test ]; then
   exec dotnet test -nologo --no-build tests/mileRio.Tests/mileRio.Tests.vbproj
 fi
-# Mono's named mutexes do not reach other processes, so the lock keeps to one running copy.
 cd "$BIN"
 exec flock -n /tmp/mileRio.lock mono mileRio.exe
