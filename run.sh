@@ -53,8 +53,8 @@ curl -s -o /dev/null -X POST -d '{"YOYANGNO":"12345678","CHART":"00000001","AGRE
 # A display with a system tray when there is none.
 if [ -z "$DISPLAY" ]; then
   export DISPLAY=:99
-  pgrep -x Xvfb >/dev/null || (Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &)
-  sleep 1
+  [ -e /tmp/.X11-unix/X99 ] || (Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &)
+  for _ in $(seq 30); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.5; done
   pgrep -x trayer >/dev/null || (trayer --edge top --align right --widthtype pixel --width 120 >/dev/null 2>&1 &)
 fi
 
