@@ -111,13 +111,19 @@ Public Module modCommon
         Return True
     End Function
 
+    ''' <summary>The first value of a query whose values @p0, @p1, … are passed as parameters.</summary>
+    Private Function ParamScalar(con As MySqlConnection, sql As String, ParamArray values() As Object) As Object
+        Using cmd As New MySqlCommand(sql, con)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
     ''' <summary>True when db.tableName exists, after creating it from its template when missing.</summary>
     Public Function TableExist(con As MySqlConnection, owner As String, db As String, tableName As String) As Boolean
-        Using cmd As New MySqlCommand(" SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = @db AND table_name = @tb ", con)
-            cmd.Parameters.AddWithValue("@db", db)
-            cmd.Parameters.AddWithValue("@tb", tableName)
-            If CInt(cmd.ExecuteScalar()) > 0 Then Return True
-        End Using
+        If CInt(ParamScalar(con, " SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = @p0 AND table_name = @p1 ", db, tableName)) > 0 Then Return True
         TableCreate(con, owner, db, tableName)
         Return True
     End Function
@@ -180,11 +186,8 @@ Public Module modCommon
 
     ''' <summary>The patient's resident number, decrypted.</summary>
     Public Function juminseek(chart As String) As String
-        Using cmd As New MySqlCommand($" SELECT AES_DECRYPT(UNHEX(wj_jumin), '{JuminKey}') FROM wj WHERE wj_chart = @chart ", myCon)
-            cmd.Parameters.AddWithValue("@chart", chart)
-            Dim v = cmd.ExecuteScalar()
-            Return If(TypeOf v Is Byte(), Encoding.Default.GetString(v), "")
-        End Using
+        Dim v = ParamScalar(myCon, $" SELECT AES_DECRYPT(UNHEX(wj_jumin), '{JuminKey}') FROM wj WHERE wj_chart = @p0 ", chart)
+        Return If(TypeOf v Is Byte(), Encoding.Default.GetString(v), "")
     End Function
 
     ''' <summary>Birth date (yyyyMMdd) from a resident number; its 7th digit gives the century.</summary>
@@ -215,20 +218,13 @@ Public Module modCommon
 
     ''' <summary>The mother's chart (wj_mother) and her birth date.</summary>
     Public Sub MotherSeek(chart As String, ByRef motherChart As String, ByRef motherYmd As String)
-        Using cmd As New MySqlCommand(" SELECT wj_mother FROM wj WHERE wj_chart = @chart ", myCon)
-            cmd.Parameters.AddWithValue("@chart", chart)
-            motherChart = Trim(cmd.ExecuteScalar() & "")
-        End Using
+        motherChart = Trim(ParamScalar(myCon, " SELECT wj_mother FROM wj WHERE wj_chart = @p0 ", chart) & "")
         If motherChart <> "" Then motherYmd = BirthYmd(juminseek(motherChart))
     End Sub
 
     ''' <summary>"1" when the day's accounts of the business unit are closed (table magam), else "0".</summary>
     Public Function magamGubunSetting(saup As String, ymd As String) As String
-        Using cmd As New MySqlCommand(" SELECT mg_check FROM magam WHERE mg_saup = @saup AND mg_ymd = @ymd ", myCon)
-            cmd.Parameters.AddWithValue("@saup", saup)
-            cmd.Parameters.AddWithValue("@ymd", ymd)
-            Return If(Trim(cmd.ExecuteScalar() & "") = "1", "1", "0")
-        End Using
+        Return If(Trim(ParamScalar(myCon, " SELECT mg_check FROM magam WHERE mg_saup = @p0 AND mg_ymd = @p1 ", saup, ymd) & "") = "1", "1", "0")
     End Function
 
     ''' <summary>Asks the eligibility service (WSREC.NhisUrl); "" when it cannot be asked.</summary>
@@ -261,10 +257,7 @@ Public Module modCommon
     Public Function JagyokSeek(name As String, jumin As String) As String
         Dim answer = AskNhis("jagyok", "jumin", jumin, "name", name)
         If answer = "" Then Return ""
-        Using cmd As New MySqlCommand($" SELECT wj_chart FROM wj WHERE wj_jumin = HEX(AES_ENCRYPT(@jumin, '{JuminKey}')) ", myCon)
-            cmd.Parameters.AddWithValue("@jumin", jumin)
-            Return answer & "/" & Trim(cmd.ExecuteScalar() & "")
-        End Using
+        Return answer & "/" & Trim(ParamScalar(myCon, $" SELECT wj_chart FROM wj WHERE wj_jumin = HEX(AES_ENCRYPT(@p0, '{JuminKey}')) ", jumin) & "")
     End Function
 
 End Module

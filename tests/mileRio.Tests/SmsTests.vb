@@ -6,9 +6,13 @@ Public Class SmsTests
         Db.Reload()
     End Sub
 
-    Public Shared Sub SendBill(auto As String, chart As String, name As String, amount As String, period As String, phone As String)
-        ProgramFixture.Desk(New With {.TITLE = "MHMidSunapSMSsend", .Chart = chart, .Suname = name, .YoyangNo = "12345678", .LinkArgs = auto, .SunapGubun = "3",
-                                      .DeptCode = "내과", .DrName = "이내과", .MisuGigan = period, .SunapKumak = amount, .QRurl = "", .HPnums = phone, .Auto = auto}, 3000)
+    Public Shared Function BillMessage(auto As String, chart As String, name As String, amount As String, period As String, phone As String) As Object
+        Return New With {.TITLE = "MHMidSunapSMSsend", .Chart = chart, .Suname = name, .YoyangNo = "12345678", .LinkArgs = auto, .SunapGubun = "3",
+                         .DeptCode = "내과", .DrName = "이내과", .MisuGigan = period, .SunapKumak = amount, .QRurl = "", .HPnums = phone, .Auto = auto}
+    End Function
+
+    Private Shared Sub SendBill(auto As String, chart As String, name As String, amount As String, period As String, phone As String)
+        ProgramFixture.Desk(BillMessage(auto, chart, name, amount, period, phone), 3000)
         For i = 1 To 100
             If Db.Scalar("SELECT sms_click FROM brsmslist WHERE sms_chart = @p0", chart) = "Y" Then Exit For
             Threading.Thread.Sleep(200)
@@ -55,9 +59,7 @@ Public Class NoSmsAccountTests
 
     <Fact>
     Public Sub SmsAccountWithoutCommaStopsWithTheCodesMessageAndSendsNothing()
-        Dim send = Threading.Tasks.Task.Run(Sub() ProgramFixture.Desk(New With {.TITLE = "MHMidSunapSMSsend", .Chart = "00000003", .Suname = "박철수", .YoyangNo = "12345678",
-            .LinkArgs = "1", .SunapGubun = "3", .DeptCode = "내과", .DrName = "이내과", .MisuGigan = "261201~261210", .SunapKumak = "150000", .QRurl = "",
-            .HPnums = "010-5555-6666", .Auto = "1"}, 3000))
+        Dim send = Threading.Tasks.Task.Run(Sub() ProgramFixture.Desk(SmsTests.BillMessage("1", "00000003", "박철수", "150000", "261201~261210", "010-5555-6666"), 3000))
         Assert.True(ProgramFixture.CloseMessageBox())
         send.Wait()
         Assert.Equal({"N", "N"}, Db.Values("SELECT sms_click, sms_center FROM brsmslist WHERE sms_chart = '00000003'"))
