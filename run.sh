@@ -50,11 +50,14 @@ for _ in $(seq 30); do curl -s -o /dev/null -X POST -d '{}' http://127.0.0.1:180
 curl -s -o /dev/null -X POST -d '{"YOYANGNO":"12345678","YN":"Y","RY":"N"}' http://127.0.0.1:18080/join/set
 curl -s -o /dev/null -X POST -d '{"YOYANGNO":"12345678","CHART":"00000001","AGREE_YN":"Y"}' http://127.0.0.1:18080/agree/set
 
-# A display with a system tray when there is none.
-if [ -z "$DISPLAY" ]; then
+# A display with a system tray when none answers (a killed Xvfb leaves its socket and lock behind).
+if ! xdotool getdisplaygeometry >/dev/null 2>&1; then
   export DISPLAY=:99
-  [ -e /tmp/.X11-unix/X99 ] || (Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &)
-  for _ in $(seq 30); do [ -e /tmp/.X11-unix/X99 ] && break; sleep 0.5; done
+  if ! xdotool getdisplaygeometry >/dev/null 2>&1; then
+    rm -f /tmp/.X11-unix/X99 /tmp/.X99-lock
+    (Xvfb :99 -screen 0 1280x800x24 >/dev/null 2>&1 &)
+    for _ in $(seq 30); do xdotool getdisplaygeometry >/dev/null 2>&1 && break; sleep 0.5; done
+  fi
   pgrep -x trayer >/dev/null || (trayer --edge top --align right --widthtype pixel --width 120 >/dev/null 2>&1 &)
 fi
 
