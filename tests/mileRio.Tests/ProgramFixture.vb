@@ -149,8 +149,7 @@ End Class
 ''' <summary>The clinic's database as the tests read and change it (csuser over TCP).</summary>
 Public Class Db
     Public Shared Sub Reload()
-        Dim sql = Path.Combine(ProgramFixture.Root, "db")
-        Using p = Process.Start("bash", $"-c ""mysql -uroot < '{sql}/schema.sql' && mysql -uroot < '{sql}/sample.sql'""")
+        Using p = Process.Start("bash", $"'{Path.Combine(ProgramFixture.Root, "tests", "mileRio.Tests", "reload.sh")}'")
             p.WaitForExit()
             Assert.Equal(0, p.ExitCode)
         End Using
