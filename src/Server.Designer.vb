@@ -18,6 +18,9 @@ Partial Public Class Server
         Me.components = New System.ComponentModel.Container()
         Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
         Me.NotifyIcon1 = New System.Windows.Forms.NotifyIcon(Me.components)
+        ' Mono's NotifyIcon(container) leaves the container out: the icon joins it here, so that
+        ' disposing the form removes the icon before the program ends (its finalizer hangs under X).
+        Me.components.Add(Me.NotifyIcon1)
         Me.MenuStrip = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.종료ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.MenuStrip.SuspendLayout()

@@ -53,10 +53,6 @@ Public Module modCommon
     ''' <summary>The clinic's connection; an Object, so that DBCONLOAD's ByRef Object fills it at once.</summary>
     Public myCon As Object
 
-    ''' <summary>Shows a message; tests may put their own handler here.</summary>
-    Public MsgHandler As Func(Of String, MessageBoxButtons, String, DialogResult) =
-        Function(text, buttons, title) MessageBox.Show(text, title, buttons)
-
     Public ReadOnly Property BasePath As String
         Get
             Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
@@ -144,7 +140,7 @@ Public Module modCommon
     End Function
 
     Public Function Msg(text As String, Optional buttons As MessageBoxButtons = MessageBoxButtons.OK, Optional level As Integer = 0, Optional title As String = "") As DialogResult
-        Return MsgHandler(text, buttons, title)
+        Return MessageBox.Show(text, title, buttons)
     End Function
 
     ''' <summary>Rounds half away from zero to digits places; cut truncates instead.</summary>

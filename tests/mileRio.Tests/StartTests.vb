@@ -41,6 +41,59 @@ Public Class BlankDatabaseAddressTests
 
 End Class
 
+''' <summary>The tray icon's menu of a copy started as the tests start it.</summary>
+<Collection("Alone")>
+Public Class TrayTests
+
+    <Fact>
+    Public Sub TrayMenuEndEndsTheProgramAndClosesItsPorts()
+        Dim before = Windows()
+        Dim panel = before(ProgramFixture.Run("xdotool", "search --onlyvisible --name ^panel$").Trim())
+        Using program = ProgramFixture.Start(ProgramFixture.Bin)
+            Try
+                ProgramFixture.WaitForPort(18001)
+                ProgramFixture.WaitForPort(20101)
+                ' The icon is the program's window that the system tray (trayer's panel) holds.
+                Dim icon = NewWindow(before, Function(g) g(0) >= panel(0) AndAlso g(0) < panel(0) + panel(2) AndAlso g(1) < panel(1) + panel(3))
+                Dim shown = Windows()
+                ProgramFixture.Run("xdotool", $"mousemove --window {icon} 12 12 click 3")
+                Dim menu = NewWindow(shown, Function(g) True)
+                ProgramFixture.Run("xdotool", $"mousemove --window {menu} 30 13 click 1")
+                Assert.True(program.WaitForExit(15000))
+                For Each port In {18001, 20101}
+                    Assert.Throws(Of SocketException)(Sub()
+                                                          Using New TcpClient("127.0.0.1", port)
+                                                          End Using
+                                                      End Sub)
+                Next
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The visible windows: id, then x, y, width and height.</summary>
+    Private Shared Function Windows() As Dictionary(Of String, Integer())
+        Dim list As New Dictionary(Of String, Integer())
+        For Each id In Split(ProgramFixture.Run("xdotool", "search --onlyvisible .*").Trim(), vbLf)
+            Dim g = Split(ProgramFixture.Run("xdotool", "getwindowgeometry --shell " & id), vbLf)
+            list(id) = {"X=", "Y=", "WIDTH=", "HEIGHT="}.Select(Function(k) CInt(g.First(Function(l) l.StartsWith(k)).Substring(k.Length))).ToArray()
+        Next
+        Return list
+    End Function
+
+    ''' <summary>The first visible window, not among before, that fits; waits up to 15 s.</summary>
+    Private Shared Function NewWindow(before As Dictionary(Of String, Integer()), fits As Func(Of Integer(), Boolean)) As String
+        For i = 1 To 75
+            Dim found = Windows().FirstOrDefault(Function(w) Not before.ContainsKey(w.Key) AndAlso fits(w.Value)).Key
+            If found IsNot Nothing Then Return found
+            Threading.Thread.Sleep(200)
+        Next
+        Throw New TimeoutException("window")
+    End Function
+
+End Class
+
 <CollectionDefinition("Alone")>
 Public Class AloneCollection
 End Class
