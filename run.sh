@@ -41,11 +41,13 @@ if ! mysql -uroot -e 'USE cs2002' 2>/dev/null; then
   mysql -uroot < db/schema.sql && mysql -uroot < db/sample.sql
 fi
 
-# The stand-ins for the Medihome service and the eligibility service; the sample clinic has
-# joined the billing-notice service, and patient 00000001 has consented.
-pkill -f 'mono .*(MedihomeService|NhisService).exe' || true
+# The stand-ins for the Medihome service, the eligibility service and the SMS agent's SQL Server
+# (the sample's Setup220); the sample clinic has joined the billing-notice service, and patient
+# 00000001 has consented.
+pkill -f 'mono .*(MedihomeService|NhisService|SmsAgentSql).exe' || true
 (cd stubs/MedihomeService/bin/Debug/net48 && exec mono MedihomeService.exe 18080) >/tmp/MedihomeService.log 2>&1 &
 (cd stubs/NhisService/bin/Debug/net48 && exec mono NhisService.exe 18090) >/tmp/NhisService.log 2>&1 &
+(cd stubs/SmsAgentSql/bin/Debug/net48 && exec mono SmsAgentSql.exe 1433) >/tmp/SmsAgentSql.log 2>&1 &
 for _ in $(seq 30); do curl -s -o /dev/null -X POST -d '{}' http://127.0.0.1:18080/join && break; sleep 1; done
 curl -s -o /dev/null -X POST -d '{"YOYANGNO":"12345678","YN":"Y","RY":"N"}' http://127.0.0.1:18080/join/set
 curl -s -o /dev/null -X POST -d '{"YOYANGNO":"12345678","CHART":"00000001","AGREE_YN":"Y"}' http://127.0.0.1:18080/agree/set
