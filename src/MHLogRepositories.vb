@@ -21,7 +21,7 @@ Public Class MHLogRepositories
 		' Passing NULL for mr_auto lets the server assign the key each time the row is
 		' written.
 		myStr = $" REPLACE INTO mhalimresult ( mr_auto, mr_ymd, mr_time, mr_gubun, mr_chart, mr_suname, mr_hp, mr_jinchal, mr_sendyn, mr_etc1, mr_etc2, mr_etc3 )
-             VALUES (NULL, '{SqlEscape(Ymd)}', '{SqlEscape(Time)}', '{SqlEscape(Gubun)}', '{SqlEscape(Chart)}', '{SqlEscape(Suname)}', '{SqlEscape(HP)}', '{SqlEscape(Jinchal)}', 'N', '', '', '') "
+             VALUES (NULL, '{SqlEscape(Ymd)}', '{SqlEscape(Time)}', '{SqlEscape(Gubun)}', '{SqlEscape(Chart)}', '{SqlEscape(Suname)}', '{SqlEscape(HP)}', '{SqlEscape(Jinchal)}', '{SqlEscape(SendYN)}', '', '', '') "
 
 		' Auto is passed by reference to My_EXECUTE, so any value it sets reaches the caller.
 		My_EXECUTE(myCon, myStr, WSREC.DBDir, Auto)

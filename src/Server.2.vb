@@ -184,11 +184,11 @@ SendSMS_Err:
             data = New Byte(4069) {}
             Dim stream As Net.Sockets.NetworkStream = client.GetStream()
             Dim bytes(4095) As Byte
-            ' A single read of at most 4096 bytes. Anything the client sends beyond that first
-            ' read is not seen.
-            Dim i As Int32 = stream.ReadAsync(bytes, 0, bytes.Length).Result
-
             Try
+                ' A single read of at most 4096 bytes. Anything the client sends beyond that first
+                ' read is not seen. A connection reset while reading ends here in the Catch.
+                Dim i As Int32 = stream.ReadAsync(bytes, 0, bytes.Length).Result
+
                 If i > 0 Then
                     listenData = System.Text.Encoding.UTF8.GetString(bytes, 0, i)
                     ' Only data starting with "{" is handled. Other data gets no reply at all.
@@ -244,7 +244,11 @@ SendSMS_Err:
         If dt.Rows.Count = 0 Then Exit Sub
 
         If Trim(dt.Rows(0)("wj_hptel")) = "" Then
+            ' The box pumps messages: the timer waits while it is open, so that no tick takes the
+            ' same row again.
+            Timer1.Stop()
             Msg("환자의 핸드폰번호가 없습니다. 확인해주세요!!", MessageBoxButtons.OK, 1, "")
+            Timer1.Start()
             Exit Sub
         End If
 
@@ -368,9 +372,9 @@ SendSMS_Err:
 
     Private Sub PrintImageYS(sender As Object, e As PrintPageEventArgs)
 
-        Dim img As Image
-        img = Image.FromFile(BasePath & "\mediPrt\" & imgFileNm)
-        e.Graphics.DrawImage(img, 0, 0)
+        Using img As Image = Image.FromFile(BasePath & "\mediPrt\" & imgFileNm)
+            e.Graphics.DrawImage(img, 0, 0)
+        End Using
 
     End Sub
 

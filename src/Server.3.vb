@@ -173,7 +173,7 @@ Partial Public Class Server
         If dr("sl_hcode") = "01" And dr("sl_omcode") <> "32" Then
             hsn3.SlCodeNM = "진찰료"
             hsn3.SlCode = "C01"
-        ElseIf dr("sl_hcode") = "02" And (Val(dr("sl_omcode")) < 90 Or Val(dr("sl_omcode")) = 99) Then
+        ElseIf dr("sl_hcode") = "02" And (Val(dr("sl_omcode")) < 90 Or Val(dr("sl_omcode")) = 99) And dr("sl_omcode") <> "14" And dr("sl_omcode") <> "15" And dr("sl_omcode") <> "16" Then
             hsn3.SlCodeNM = "입원료"
             hsn3.SlCode = "C02"
         ElseIf dr("sl_hcode") = "03" Then

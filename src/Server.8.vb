@@ -67,14 +67,15 @@ Partial Public Class Server
         Dim Query As String
         ' Tables are split by year as sn{yyyy}. A range from 20230105 to 20250310 reads sn2023
         ' UNION ALL sn2024 UNION ALL sn2025. Years come from the first four characters through
-        ' Val, so a non-numeric prefix gives 0.
+        ' Val, so a non-numeric prefix gives 0; an end year before the start's reads the start's
+        ' year alone.
         If year1 = year2 Then
             Query = String.Format(" SELECT * FROM sn{0} WHERE sn_chart = '{1}' and sn_sunapgu = '3' and sn_etc7 = '33' ", year1, SqlEscape(chart))
         Else
             Dim j As Integer
             j = year1 + 1
             Query = String.Format(" SELECT * FROM sn{0} WHERE sn_chart = '{1}' and sn_sunapgu = '3' and sn_etc7 = '33' ", year1, SqlEscape(chart))
-            Do
+            Do While j <= year2
                 Query += String.Format(" UNION ALL
 						      SELECT * FROM sn{0} WHERE sn_chart = '{1}' and sn_sunapgu = '3' and sn_etc7 = '33' ", j, SqlEscape(chart))
                 If j = year2 Then
@@ -94,13 +95,12 @@ Partial Public Class Server
                 With Me.SnRecords(i)
                     .SnAuto = row("sn_auto")
                     ' A receipt with an outstanding amount is kept only if a misu row points back
-                    ' to it through ms_prevauto. A skipped row still advances i and still counts
-                    ' toward the return value, but only .SnAuto is set in this pass.
+                    ' to it through ms_prevauto. A skipped row leaves i as it is, so the next row
+                    ' takes its slot.
                     If Val(row("sn_misukumak")) > 0 Then
                         Query = String.Format(" SELECT 1 FROM misu WHERE ms_prevauto = {0} ", .SnAuto)
                         Dim rs3 As DataTable = modCommon.My_SELECT(myCon, Query, WSREC.DBDir)
                         If rs3.Rows.Count = 0 Then
-                            i += 1
                             Continue For
                         End If
                     End If
@@ -138,7 +138,7 @@ Partial Public Class Server
             Dim j As Integer
             j = year1 + 1
             Query = String.Format(" SELECT * FROM sn{0} WHERE sn_chart = '{1}' and (sn_sunapgu = '1' or sn_sunapgu = '2' or (sn_sunapgu = '3' and sn_etc7 = '33')) ", year1, SqlEscape(Chart))
-            Do
+            Do While j <= year2
                 Query += String.Format(" UNION ALL
 						      SELECT * FROM sn{0} WHERE sn_chart = '{1}' and (sn_sunapgu = '1' or sn_sunapgu = '2' or (sn_sunapgu = '3' and sn_etc7 = '33')) ", j, SqlEscape(Chart))
                 If j = year2 Then
@@ -158,7 +158,6 @@ Partial Public Class Server
                         Query = String.Format(" SELECT 1 FROM misu WHERE ms_prevauto = {0} ", .SnAuto)
                         Dim rs3 As DataTable = modCommon.My_SELECT(myCon, Query, WSREC.DBDir)
                         If rs3.Rows.Count = 0 Then
-                            i += 1
                             Continue For
                         End If
                     End If
@@ -194,7 +193,7 @@ Partial Public Class Server
             Dim j As Integer
             j = year1 + 1
             Query = String.Format(" SELECT * FROM sn{0} WHERE sn_chart = '{1}' and (sn_sunapgu = '1' or sn_sunapgu = '2') ", year1, SqlEscape(Chart))
-            Do
+            Do While j <= year2
                 Query += String.Format(" UNION ALL
 						      SELECT * FROM sn{0} WHERE sn_chart = '{1}' and (sn_sunapgu = '1' or sn_sunapgu = '2') ", j, SqlEscape(Chart))
                 If j = year2 Then
@@ -214,7 +213,6 @@ Partial Public Class Server
                         Query = String.Format(" SELECT 1 FROM misu WHERE ms_prevauto = {0} ", .SnAuto)
                         Dim rs3 As DataTable = modCommon.My_SELECT(myCon, Query, WSREC.DBDir)
                         If rs3.Rows.Count = 0 Then
-                            i += 1
                             Continue For
                         End If
                     End If
@@ -256,7 +254,8 @@ Partial Public Class Server
                              AND snb_restkumak <> 0
                              AND snb_dc <> '1' ", SqlEscape(Chart))
         Dim rs2 As DataTable = modCommon.My_SELECT(myCon, query, WSREC.DBDir)
-        If rs2.Rows.Count <> 0 Then
+        ' With no such bill the aggregate still gives one row, whose sum is NULL.
+        If rs2.Rows.Count <> 0 AndAlso Not IsDBNull(rs2.Rows(0).Item("snkumak")) Then
             ' The Object-to-String comparison is late-bound, so payAmt must parse as a number. For
             ' example, "15000" matches a sum of 15000.
             If rs2.Rows(0).Item("snkumak") = payAmt Then

@@ -276,7 +276,7 @@ Partial Public Class Server
     Public Function snbSearchAll(Chart As String) As Boolean
         ' Aggregates with no GROUP BY fold every matching batch for the chart into one row, so the
         ' loop fills SnbRecord once with totals. sunapKumak gets the summed remaining balance, and
-        ' fymd to lymd spans all batches.
+        ' fymd to lymd spans all batches. With no such batch that one row is all NULL.
         Dim mySQL As String = String.Format("  SELECT snb_suname, snb_chart, snb_jinchal, sum(snb_chongkumak) as chongkumak,
                              sum(snb_chungkumak) as chungkumak,
                              sum(snb_bonkumak) as bonkumak,
@@ -293,7 +293,7 @@ Partial Public Class Server
                              AND snb_restkumak <> 0
                              AND snb_dc <> '1' ", SqlEscape(Chart))
         Dim myTable = My_SELECT(myCon, mySQL, WSREC.DBDir)
-        If myTable.Rows.Count <> 0 Then
+        If myTable.Rows.Count <> 0 AndAlso Not IsDBNull(myTable.Rows(0)("snb_chart")) Then
             For Each eRow As DataRow In myTable.Rows
                 With SnbRecord
                     .Chart = eRow("snb_chart")

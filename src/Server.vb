@@ -12,6 +12,7 @@ Imports pelnodexMiddleware.Exceptions
 Partial Public Class Server
     Inherits System.Windows.Forms.Form
 
+    Private Shared appMutex As Mutex
     Private _server As SocketServer
     Friend CurrentUser As clsVarSetup.userRecord = New clsVarSetup.userRecord
 
@@ -44,7 +45,7 @@ Partial Public Class Server
     Sub New()
         Dim MName$ = "mileRioUnique"
         Dim createdNew As Boolean
-        Dim appMutex As New Mutex(True, MName, createdNew)
+        appMutex = New Mutex(True, MName, createdNew)
         If Not createdNew Then End
 
         Dim GEI As New GlobalExceptionInjector
@@ -104,9 +105,8 @@ Partial Public Class Server
                 End If
                 software.Close()
             End Using
+            regKey?.Close()
         End If
-
-        OpenFireWall()
 
         ModMedihome.UsrR.ID = "z"
         ModMedihome.UsrR.aInsert = "1"
@@ -167,6 +167,7 @@ Partial Public Class Server
 
     Private Sub Server_Load(sender As Object, e As EventArgs) Handles Me.Load
         ModMedihome.BaseListDataRead()
+        OpenFireWall()
         If WSREC.MedihomeUsePC = "Y" Then
             Dim strSQL As String
             Dim p As New Process
@@ -174,7 +175,7 @@ Partial Public Class Server
             Dim aryIP = Split(ModMedihome.BaseListR.실손보험청구.CIip, "/")
             Dim APPPath = aryIP(0)
             Dim CIcenterCode = WKSREC(1).Yoyangno
-            Dim svIP As String = aryIP(1)
+            Dim svIP As String = ModMedihome.BaseListR.실손보험청구.IP
             Dim svPort = Split(ModMedihome.BaseListR.실손보험청구.CIport, "/")(0)
 
             strSQL = " SELECT * FROM baselist WHERE bl_gubun = '실손보험청구' AND bl_code = 'CInsurance' "
@@ -285,7 +286,7 @@ Partial Public Class Server
             Exit Sub
         End If
         If Not MSSQLConnection2(HomeCon, WSREC.Setup220, Trim(WSREC.Setup221), mysms_id, mysms_pass) Then
-
+            svCon.Close()
             HomeCon = Nothing
             Exit Sub
         End If
@@ -331,12 +332,14 @@ Partial Public Class Server
     End Sub
 
     Private Function Server2Con(ByRef sCon As MySql.Data.MySqlClient.MySqlConnection) As Boolean
+        Dim sFile$ = Application.StartupPath & "\SuClient.ini"
         Dim sPort As String = "3108"
-        Dim sUid As String = "root"
-        Dim sPwd As String = "<DB_PASSWORD>"
+        ' SuClient.ini keys 108 and 109 hold the central SMS server's account.
+        Dim sUid As String = SuClientReadToString("108", sFile)
+        Dim sPwd As String = SuClientReadToString("109", sFile)
         Dim sIP As String = "203.0.113.10"
         ' SuClient.ini key 107 points the central SMS server elsewhere; blank keeps the address above.
-        Dim iniIP As String = SuClientReadToString("107", Application.StartupPath & "\SuClient.ini")
+        Dim iniIP As String = SuClientReadToString("107", sFile)
         If Trim(iniIP) <> "" Then sIP = Trim(iniIP)
 
         Try
@@ -414,6 +417,8 @@ Partial Public Class Server
                     DATE_FORMAT(now(),'%Y%m%d%H%i%s'), '{ GetStr(CStr(dR("sms_sender") & ""), 0) }' , '{ GetStr(CStr(dR("sms_sendtel") & ""), 0) }') "
 
             My_EXECUTE(svCon, strSQL, "cpm")
+            ' A failed insert leaves the row unsent, so that the next send tries it again.
+            If Err.Number <> 0 Then MHSMSSend_Click = False
 
         End With
 

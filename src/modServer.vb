@@ -50,9 +50,9 @@ Module modServer
 
 		dt.NewRow()
 
-		' Splitting on commas and colons means a value that holds either character is broken
-		' into extra pieces. The columns after it are shifted or an index goes past the end.
-		strs = Split(LineStr, ",")
+		' Pairs are split at the commas outside quotes, and each pair at its first colon, so a
+		' value may hold either character.
+		strs = System.Text.RegularExpressions.Regex.Split(LineStr, ",(?=(?:[^""]*""[^""]*"")*[^""]*$)")
 
 		j = 0
 		' The value array matches the column count. A line with more pairs than columns throws
@@ -62,7 +62,7 @@ Module modServer
 		For Each Strval2 In strs
 			' An empty line, or a pair without a colon, has no strvvv(1). That throws when
 			' eventId is 1.
-			strvvv = Split(Strval2, ":")
+			strvvv = Split(Strval2, ":", 2)
 			l = strvvv.Length
 
 			If eventId = 1 Then

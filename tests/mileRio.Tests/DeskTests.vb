@@ -46,7 +46,7 @@ Public Class DeskTests
         ProgramFixture.Desk(notification, 2000)
         ProgramFixture.Desk(notification, 2000)
         Assert.Equal(sent + 1, Notices().Count)
-        Assert.Equal({"1", "00000001", "홍길동", "010-1111-2222", "01"}, Db.Values("SELECT mr_gubun, mr_chart, mr_suname, mr_hp, mr_jinchal FROM mhalimresult"))
+        Assert.Equal({"1", "00000001", "홍길동", "010-1111-2222", "01", "Y"}, Db.Values("SELECT mr_gubun, mr_chart, mr_suname, mr_hp, mr_jinchal, mr_sendyn FROM mhalimresult"))
 
         Dim kakao = JObject.Parse(ProgramFixture.Desk(New With {.TITLE = "SendKakao", .Yoyangno = "12345678", .Chart = "00000001", .Jinchal = "02", .SMSgubun = "0", .HPNcustom = ""}))
         Assert.Equal("6", CStr(kakao("SMSgubun")))

@@ -76,6 +76,12 @@ Public Class GatewayTests
         Assert.Equal("7000", CStr(Data(New With {.CMD = "SnMidsearch", .Chart = "00000001", .SSymd = "20260101", .EEymd = "20261231"}).Single()("snKumak")))
         Assert.Equal(3, Data(New With {.CMD = "SNAllsearch", .Chart = "00000001", .SSymd = "20260101", .EEymd = "20261231"}).Count())
         Assert.Equal(2, Data(New With {.CMD = "SNsearch", .Chart = "00000001", .SSymd = "20260101", .EEymd = "20261231"}).Count())
+
+        ' A receipt with an outstanding amount that no misu row points back to is left out.
+        Db.Exec("INSERT INTO sn2026 (sn_auto, sn_chart, sn_jinchal, sn_ymd, sn_jymd, sn_sunapgu, sn_boninkumak, sn_misukumak) VALUES (10, '00000001', '01', '20261202', '20261202', '1', 5000, 5000)")
+        Assert.Equal({"13500", "18000"}, Data(New With {.CMD = "SNsearch", .Chart = "00000001", .SSymd = "20260101", .EEymd = "20261231"}).Select(Function(r) CStr(r("snKumak"))))
+        ' An empty end date reads the start's year alone.
+        Assert.Equal(2, Data(New With {.CMD = "SNsearch", .Chart = "00000001", .SSymd = "20260101", .EEymd = ""}).Count())
     End Sub
 
     <Fact>
@@ -86,6 +92,7 @@ Public Class GatewayTests
         Assert.Equal({"150000", "20261201", "20261210"}, {"sunapKumak", "fymd", "lymd"}.Select(Function(f) CStr(Data(New With {.CMD = "snbSearchAll", .Chart = "00000003"})(f))))
         Assert.Equal("80000", CStr(Data(New With {.CMD = "snbSearchDetail", .Chart = "00000004", .snbAuto = "2"})("sunapKumak")))
         Assert.False(CBool(Data(New With {.CMD = "snbSearchDetail", .Chart = "00000003", .snbAuto = "2"})))
+        Assert.False(CBool(Data(New With {.CMD = "snbSearchAll", .Chart = "00000002"})))
         Assert.Equal("박정형", CStr(Data(New With {.CMD = "SDsearchDetail", .Chart = "00000001", .sdYmd = "20261205", .sdTime = "1100", .jinchal = "02", .sunapkumak = "35000"})("DRname")))
         Assert.False(CBool(Data(New With {.CMD = "SDsearchDetail", .Chart = "00000001", .sdYmd = "20261205", .sdTime = "1100", .jinchal = "02", .sunapkumak = "30000"})))
     End Sub
@@ -99,6 +106,7 @@ Public Class GatewayTests
         Assert.False(confirm("PaymentMidSunapConfirm", "12345678/1/00000003", "", "100000"))
         Assert.True(CBool(Data(New With {.CMD = "PaymentMSAllConf", .Chart = "00000003", .payAmt = "150000"})))
         Assert.False(CBool(Data(New With {.CMD = "PaymentMSAllConf", .Chart = "00000003", .payAmt = "1"})))
+        Assert.False(CBool(Data(New With {.CMD = "PaymentMSAllConf", .Chart = "00000002", .payAmt = "0"})))
     End Sub
 
     <Fact>
@@ -119,13 +127,13 @@ Public Class GatewayTests
     Public Sub ReceiptLinesAreSortedIntoTheirItemCategories()
         Db.Exec("INSERT INTO sn2026 (sn_auto, sn_chart, sn_weibgu, sn_yuhyung, sn_jinchal, sn_jymd, sn_lymd, sn_sunapgu) VALUES (9, '00000001', '2', '06', '01', '20260315', '20260315', '1')")
         Db.Exec("INSERT INTO st2026 (st_snauto) VALUES (9)")
-        Dim lines = {"01|00|", "01|32|", "03||3", "03||1", "04||5", "08|25|", "08|30|", "08|40|", "09|30|", "09|10|", "10|14|", "10|21|", "15|40|", "15|41|", "16||"}
+        Dim lines = {"01|00|", "01|32|", "03||3", "03||1", "04||5", "08|25|", "08|30|", "08|40|", "09|30|", "09|10|", "10|14|", "10|21|", "15|40|", "15|41|", "16||", "02|01|", "02|14|", "02|16|"}
         For i = 0 To lines.Length - 1
             Dim p = Split(lines(i), "|")
             Db.Exec("INSERT INTO sl2026 (sl_snauto, sl_seq, sl_hcode, sl_omcode, sl_yakgu) VALUES (9, @p0, @p1, @p2, @p3)", i, p(0), p(1), p(2))
         Next
         Dim receipt = Data(New With {.CMD = "ReceiptDetail", .Chart = "00000001", .Ymd = "20260315", .SnAuto = "9"})
-        Assert.Equal({"C01", "S06", "C05", "C04", "C07", "C09", "C16", "C09", "S04", "C10", "C11", "C12", "S05", "S06", "C03"},
+        Assert.Equal({"C01", "S06", "C05", "C04", "C07", "C09", "C16", "C09", "S04", "C10", "C11", "C12", "S05", "S06", "C03", "C02", "C022", "C021"},
                      receipt("SN3").Select(Function(l) CStr(l("SlCode"))))
         Assert.Equal({"일반", "P05"}, {CStr(receipt("SN")("InsureType")), CStr(receipt("SN")("InsureTypeCD"))})
         Assert.Empty(receipt("SN2"))
@@ -143,7 +151,7 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
-    Public Sub UnknownOperationFailureAndEmptyConnectionGetTheErrorReply()
+    Public Sub UnknownOperationFailureAndEmptyConnectionGetTheErrorReplyAndAResetIsSurvived()
         For Each request In {"{""CMD"":""Nope"",""Chart"":""00000001""}", "{""CMD"":""SNsearch"",""Chart"":""00000001""}"}
             Assert.StartsWith("{ ""RESULT"":""ERROR""", ProgramFixture.Gateway(request))
         Next
@@ -153,6 +161,12 @@ Public Class GatewayTests
             Assert.StartsWith("{ ""RESULT"":""ERROR""", reply)
             Assert.EndsWith("<_HWN_HWA_DATA_EOF_>", reply)
         End Using
+        ' A client that resets the connection before it sends anything.
+        Using s As New Socket(SocketType.Stream, ProtocolType.Tcp) With {.LingerState = New LingerOption(True, 0)}
+            s.Connect("127.0.0.1", 18001)
+        End Using
+        Threading.Thread.Sleep(1000)
+        Assert.True(CBool(Data(New With {.CMD = "JinryoCloseChk", .code = "02", .Ymd = Today})))
     End Sub
 
 End Class

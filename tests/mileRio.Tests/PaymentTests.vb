@@ -14,7 +14,7 @@ Public Class PaymentTests
     Private Shared Function Pay(snbAuto As String, amount As String) As Threading.Tasks.Task(Of JToken)
         Return Threading.Tasks.Task.Run(Function() ProgramFixture.Data(New With {.CMD = "paymentChartAdd", .halbu = "00", .snbAuto = snbAuto, .sunapkumak = amount,
             .Retcd = "0000", .AprvNo = "A" & snbAuto, .AprvYmd = ProgramFixture.Today, .AprvTime = "101010", .AprvAmt = amount, .AcquireCD = "01",
-            .Vanretmsg = "정상승인", .DcAmt = "0", .PayID = "12345678/" & snbAuto & "/chart"}))
+            .Vanretmsg = "승인: 정상, 일시불", .DcAmt = "0", .PayID = "12345678/" & snbAuto & "/chart"}))
     End Function
 
     Private Shared Function Written() As String()
@@ -29,8 +29,8 @@ Public Class PaymentTests
         Dim sn = Db.Table($"SELECT * FROM sn{Year} WHERE sn_chart = '00000003'").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"3", "33", "150000", "150000", "20261201", "20261210", "20261201", "05", "1"},
                      {"sn_sunapgu", "sn_etc7", "sn_card", "sn_boninkumak", "sn_fymd", "sn_lymd", "sn_jymd", "sn_yuhyung", "sn_jongbl"}.Select(Function(c) CStr(sn(c))))
-        Assert.Equal({"12345678/1/chart", "A1", "150000", "0", CStr(sn("sn_auto"))},
-                     Db.Values("SELECT mh_payid, mh_aprvno, mh_aprvamt, mh_aprvcancel, mh_snauto FROM medisunap"))
+        Assert.Equal({"12345678/1/chart", "A1", "150000", "0", CStr(sn("sn_auto")), "승인: 정상, 일시불"},
+                     Db.Values("SELECT mh_payid, mh_aprvno, mh_aprvamt, mh_aprvcancel, mh_snauto, mh_vanretmsg FROM medisunap"))
         Assert.Equal({CStr(sn("sn_auto")), "150000", "0", "2"}, Db.Values("SELECT snbl_snauto, snbl_cardkumak, snbl_restkumak, snbl_check FROM snbatchlist WHERE snbl_snbauto = 1"))
         Assert.Equal({"0", "2", ProgramFixture.Today}, Db.Values("SELECT snb_restkumak, snb_check, snb_lastymd FROM snbatch WHERE snb_auto = 1"))
         ' The card pays the whole rest, so the deposits stay as they were.

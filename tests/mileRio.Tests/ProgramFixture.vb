@@ -74,7 +74,7 @@ Public Class ProgramFixture
 
     ''' <summary>Sends one request line to the gateway port and reads the reply to its end.</summary>
     Public Shared Function Gateway(request As Object) As String
-        Using c As New TcpClient("127.0.0.1", 18001)
+        Using c As New TcpClient("127.0.0.1", 18001) With {.ReceiveTimeout = 30000}
             Dim s = c.GetStream()
             Dim b = Encoding.UTF8.GetBytes(If(TypeOf request Is String, request, JsonConvert.SerializeObject(request)))
             s.Write(b, 0, b.Length)

@@ -58,6 +58,22 @@ Public Class SmsTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ARowTheCentralServerRefusesIsSentWithTheNextSms()
+        Db.Exec("RENAME TABLE cpm.smslist TO cpm.smslist_away")
+        ProgramFixture.Desk(BillMessage("1", "00000003", "박철수", "150000", "261201~261210", "010-5555-6666"), 3000)
+        For i = 1 To 100
+            If CStr(Db.Scalar("SELECT snb_etc3 FROM snbatch WHERE snb_auto = 1")) = "1" Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.Equal({"N", "N"}, Db.Values("SELECT sms_click, sms_center FROM brsmslist WHERE sms_chart = '00000003'"))
+
+        Db.Exec("RENAME TABLE cpm.smslist_away TO cpm.smslist")
+        SendBill("2", "00000004", "최민수", "80000", "261101~261120", "010-7777-8888")
+        Assert.Equal({"Y", "Y"}, Db.Values("SELECT sms_click, sms_center FROM brsmslist WHERE sms_chart = '00000003'"))
+        Assert.Equal("1", CStr(Db.Scalar("SELECT COUNT(*) FROM cpm.smslist WHERE sms_chart = '00000003'")))
+    End Sub
+
 End Class
 
 ''' <summary>The program started with an SMS account setting (Setup222) that has no comma.</summary>

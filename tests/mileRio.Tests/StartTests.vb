@@ -30,13 +30,55 @@ Public Class BlankDatabaseAddressTests
             File.Copy(f, Path.Combine(folder, Path.GetFileName(f)), True)
         Next
         File.WriteAllLines(Path.Combine(folder, "SuClient.ini"), {"[0002]", "02=", "04=cs2002", "05=4", "106=3306"})
+        Assert.True(StartShowsMessageBox(folder))
+    End Sub
+
+    ''' <summary>Starts a copy in folder: True when it shows a message box (closed here); the copy is ended.</summary>
+    Public Shared Function StartShowsMessageBox(folder As String) As Boolean
         Using program = ProgramFixture.Start(folder)
             Try
-                Assert.True(ProgramFixture.CloseMessageBox())
+                Return ProgramFixture.CloseMessageBox()
             Finally
                 If Not program.HasExited Then program.Kill()
             End Try
         End Using
+    End Function
+
+End Class
+
+''' <summary>Starts with the sample's gateway setting changed, each in a copy of its own.</summary>
+<Collection("Alone")>
+Public Class GatewaySettingAtStartTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Db.Reload()
+    End Sub
+
+    Private Shared Sub Change(sql As String)
+        Db.Reload()
+        Db.Exec(sql)
+        Environment.SetEnvironmentVariable("NETSH_RULES", ProgramFixture.NetshRules)
+        File.Delete(ProgramFixture.NetshRules)
+    End Sub
+
+    <Fact>
+    Public Sub FirewallOpensTheConfiguredClickPort()
+        Change("UPDATE baselist SET bl_etc3 = '18080/18001/20102' WHERE bl_code = 'CInsurance'")
+        Using program = ProgramFixture.Start(ProgramFixture.Bin)
+            Try
+                ProgramFixture.WaitForPort(20102)
+                Assert.Matches("localport: +20102", ProgramFixture.Run("netsh", "advfirewall firewall show rule name=20102"))
+            Finally
+                If Not program.HasExited Then program.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MissingGatewaySettingShowsTheCodesMessage()
+        Change("DELETE FROM baselist WHERE bl_code = 'CInsurance'")
+        Assert.True(BlankDatabaseAddressTests.StartShowsMessageBox(ProgramFixture.Bin))
     End Sub
 
 End Class
