@@ -1,4 +1,4 @@
-' Stand-in for the SMS agent's SQL Server that mileRio's MHSMSSend_Center (src/Server.2.vb) writes to through
+' Stand-in for the SMS agent's SQL Server that mileRio's MHSMSSend_Center (src/Server.Gateway.vb) writes to through
 ' System.Data.SqlClient. SQL Server is a host program and is not rebuilt: this speaks just enough TDS for that
 ' client under Mono (PRELOGIN without encryption, LOGIN7, RPC and SQL batch requests), interprets no SQL and
 ' keeps no tables. Each statement is answered as done with one row and appended, with its parameters, to
