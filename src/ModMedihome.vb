@@ -22,8 +22,7 @@ Module ModMedihome
     Friend Function SuClientReadToString(KeyName As String, iniPath As String) As String
         Dim AppName As String
         Dim ReturnString As System.Text.StringBuilder
-        Dim Temp As String
-        Dim Default_Renamed As String
+        Dim DefaultValue As String
         Dim FileName As String
 
         ' Capacity 80 is passed as the buffer size. The API copies at most 79 characters plus the
@@ -31,9 +30,9 @@ Module ModMedihome
         ReturnString = New System.Text.StringBuilder(80)
         AppName = "0002"
         ' A missing key or missing file returns this single space instead of an empty buffer.
-        Default_Renamed = " "
+        DefaultValue = " "
         FileName = System.Windows.Forms.Application.StartupPath & "\" & "SuClient.ini"
-        Temp = GetPrivateProfileString(AppName, KeyName, Default_Renamed, ReturnString, ReturnString.Capacity, FileName)
+        GetPrivateProfileString(AppName, KeyName, DefaultValue, ReturnString, ReturnString.Capacity, FileName)
 
         SuClientReadToString = RTrim(pelnodexModCommon.modCommon.GetStr(ReturnString.ToString, 0))
     End Function
@@ -85,7 +84,7 @@ Module ModMedihome
     ''' Loads the batch totals keyed by the batch auto number. Returns True when a row is found.
     ''' </summary>
     Public Function stbReadFromAuto(ByRef stbR As stbRecord, snbAuto As Double) As Boolean
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim s As String = " "
 
         ' Clearing first means a miss returns False with an empty 35-slot array rather than stale
@@ -99,15 +98,15 @@ Module ModMedihome
         s = " SELECT * FROM stbatch "
         s = s & " WHERE stb_snbauto = " & snbAuto & " "
 
-        Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
-        If (Row.Rows.Count = 0) Then
+        dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
+        If (dt.Rows.Count = 0) Then
             stbReadFromAuto = False
         Else
             stbReadFromAuto = True
-            stbR = stbReadFromRs(Row.Rows(0))
+            stbR = stbReadFromRs(dt.Rows(0))
         End If
 
-        Row = Nothing
+        dt = Nothing
     End Function
 
     ''' <summary>
@@ -506,7 +505,7 @@ Module ModMedihome
     ''' Loads one live batch header by key. Returns True when a row is found.
     ''' </summary>
     Public Function snbReadFromAuto(ByRef snb2R As snb2Record, snbAuto As Double) As Boolean
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim s As String = " "
 
         ' On a miss the caller still gets the "0" flag defaults from New(True). On a hit the
@@ -518,20 +517,18 @@ Module ModMedihome
         ' Rows marked cancelled (snb_dc = '1') are treated as not found.
         s = s & " AND snb_dc <> '1' "
 
-        Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
-        If (Row.Rows.Count = 0) Then
+        dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
+        If (dt.Rows.Count = 0) Then
             snbReadFromAuto = False
         Else
             snbReadFromAuto = True
-            snb2R = snbReadFromRs(Row.Rows(0))
+            snb2R = snbReadFromRs(dt.Rows(0))
         End If
 
-        Row = Nothing
+        dt = Nothing
     End Function
 
-    Friend Function snbReadFromRs(dRc As DataRow) As snb2Record
-
-        Dim dR = dRc
+    Friend Function snbReadFromRs(dR As DataRow) As snb2Record
         ' The result starts as a default structure, not New snb2Record(True), so the "0" flag
         ' defaults from that constructor are not applied here. Fields whose column is absent end
         ' up as empty strings or zero.
@@ -883,7 +880,7 @@ Module ModMedihome
     ''' Returns the next line sequence within one batch and section.
     ''' </summary>
     Public Function snblSeqSeek(snbAuto As Double, Section As String) As Integer
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim s As String = ""
 
 
@@ -893,18 +890,18 @@ Module ModMedihome
         ' batch key is appended as text.
         s = s & " AND snbl_section = '" & MySql.Data.MySqlClient.MySqlHelper.EscapeString(Section & "") & "' "
         s = s & " AND snbl_dc <> '1' "
-        Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
-        If (Row.Rows.Count = 0) Then
+        dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
+        If (dt.Rows.Count = 0) Then
             snblSeqSeek = 1
         Else
             ' The query aliases the column as "seq" but this reads "Seq"; DataTable column lookup
             ' falls back to a case-insensitive match, so both spellings resolve to the same
             ' column. Because IFNULL(MAX(...), 0) always yields exactly one row, the usual result
             ' is the highest live sequence plus one, or 1 when the batch has no live lines.
-            snblSeqSeek = Row.Rows(0)("Seq") + 1
+            snblSeqSeek = dt.Rows(0)("Seq") + 1
         End If
 
-        Row = Nothing
+        dt = Nothing
     End Function
 
     ''' <summary>
@@ -912,7 +909,7 @@ Module ModMedihome
     ''' key.
     ''' </summary>
     Public Function snblAutoSeek(snbAuto As Double, Section As String, Seq As Integer) As Double
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim s As String = " "
 
         s = " SELECT snbl_auto FROM snbatchlist "
@@ -922,19 +919,17 @@ Module ModMedihome
         ' A cancelled line is not returned, even when its section and seq match.
         s = s & " AND snbl_dc <> '1' "
 
-        Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
-        If (Row.Rows.Count = 0) Then
+        dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
+        If (dt.Rows.Count = 0) Then
             snblAutoSeek = 0
         Else
-            snblAutoSeek = Row.Rows(0)("snbl_auto")
+            snblAutoSeek = dt.Rows(0)("snbl_auto")
         End If
 
-        Row = Nothing
+        dt = Nothing
     End Function
 
-    Public Function snbmReadFromRs(dRc As DataRow) As snbmRecord
-
-        Dim dR = dRc
+    Public Function snbmReadFromRs(dR As DataRow) As snbmRecord
 
         snbmReadFromRs = New snbmRecord(True)
         With snbmReadFromRs
@@ -1026,7 +1021,7 @@ Module ModMedihome
     ''' counting only section '1' rows.
     ''' </summary>
     Public Function snbmMaxSeqSeek(snbmAuto As Double, snbmKind As String, itAuto As Double, Chart As String) As Integer
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim s As String = ""
 
 
@@ -1041,18 +1036,18 @@ Module ModMedihome
         s = s & " AND snbm_dc <> '1' "
         s = s & " ORDER BY snbm_ymd ASC, snbm_auto ASC "
 
-        Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
-        If (Row.Rows.Count = 0) Then
+        dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, s, pelnodexModCommon.modCommon.WSREC.DBDir)
+        If (dt.Rows.Count = 0) Then
             snbmMaxSeqSeek = 1
         Else
             ' Same single-row behaviour as snblSeqSeek: the MAX with IFNULL always returns one
             ' row, so this is the highest live seq plus one. With live seqs 1 and 4 the result is
             ' 5; with no matching rows it is 0 + 1 = 1.
-            snbmMaxSeqSeek = Row.Rows(0)("Seq") + 1
+            snbmMaxSeqSeek = dt.Rows(0)("Seq") + 1
 
         End If
 
-        Row = Nothing
+        dt = Nothing
     End Function
 
     ''' <summary>
@@ -1061,7 +1056,7 @@ Module ModMedihome
     ''' </summary>
     Public Sub BaseListDataRead()
         Dim istr As String
-        Dim Row As DataTable
+        Dim dt As DataTable
         Dim dR As DataRow
 
         ' The record is reset before the query runs. If the query fails, the exception is
@@ -1079,10 +1074,10 @@ WHERE bl_gubun IN (
        '실손보험청구'
 ) 
 ORDER BY bl_gubun, (case when bl_gubun = 'CFuseAdd' then bl_code*1 else bl_code end) ", DBPass)
-            Row = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, istr, pelnodexModCommon.modCommon.WSREC.DBDir)
+            dt = pelnodexModCommon.modCommon.My_SELECT(pelnodexModCommon.modCommon.myCon, istr, pelnodexModCommon.modCommon.WSREC.DBDir)
 
-            If Row.Rows.Count > 0 Then
-                For Each dR In Row.Rows
+            If dt.Rows.Count > 0 Then
+                For Each dR In dt.Rows
 
                     Dim Gubun As String = Trim(dR("bl_gubun") & "")
                     Dim Code As String = Trim(dR("bl_code") & "")
@@ -1122,7 +1117,7 @@ ORDER BY bl_gubun, (case when bl_gubun = 'CFuseAdd' then bl_code*1 else bl_code 
 
 
             End If
-            Row.Dispose()
+            dt.Dispose()
 
         Catch ex As Exception
 
