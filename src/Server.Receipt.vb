@@ -39,9 +39,9 @@ Partial Public Class Server
                     Dim Chart As String = dR("sn_chart")
                     Dim SnWeibgu As String = dR("sn_weibgu")
                     Dim SnJymd As String = dR("sn_jymd")
-                    Dim Jongbl As String = ""
+                    Dim ItAuto As String = ""
                     Dim InsureType As String
-                    InsureType = InsureDetail(SnSaup, Chart, SnWeibgu, SnJymd, Jongbl)
+                    InsureType = InsureDetail(SnSaup, Chart, SnWeibgu, SnJymd, ItAuto)
                     Select Case InsureType
                         ' An empty result and "0" both map to P01.
                         Case ""
@@ -77,11 +77,11 @@ Partial Public Class Server
                     Dim Chart As String = dR("sn_chart")
                     Dim SnWeibgu As String = dR("sn_weibgu")
                     Dim SnJymd As String = dR("sn_jymd")
-                    Dim Jongbl As String = ""
+                    Dim ItAuto As String = ""
                     Dim InsureType As String
 
-                    InsureType = InsureDetail(SnSaup, Chart, SnWeibgu, SnJymd, Jongbl)
-                    Dim Jongblelt As String = JongblDetail(Jongbl, SnSaup, SnWeibgu, Chart, SnJymd, dR("sn_jongbl"))
+                    InsureType = InsureDetail(SnSaup, Chart, SnWeibgu, SnJymd, ItAuto)
+                    Dim Jongblelt As String = JongblDetail(ItAuto, SnSaup, SnWeibgu, Chart, SnJymd, dR("sn_jongbl"))
                     Select Case InsureType
                         ' Result "4" is checked before the Jongblelt class, so it wins over every
                         ' class below.

@@ -97,7 +97,6 @@ Partial Public Class Server
                 InsureDetail = RS.Rows(0)("jr_gongsang")
             End If
         End If
-        InsureDetail = InsureDetail
     End Function
     ''' <summary>
     ''' Listed codes map "16xx" to "Dxx", covering 01 to 26, 49 to 59 and 80 to 88. Any other input
@@ -334,7 +333,6 @@ Partial Public Class Server
             YkAutoSeek = 0
         End If
         RS.Dispose()
-        RS = Nothing
     End Function
 
 
@@ -354,7 +352,7 @@ Partial Public Class Server
             ' The aes_decrypt result arrives as bytes and is turned into text with the system
             ' default code page.
             Dim Jumin As String = Encoding.Default.GetString(rs.Rows(0)("wjjumin"))
-            Dim chshymd As String = Trim(rs.Rows(0)("bh_chymd") & "")
+            Dim Chymd As String = Trim(rs.Rows(0)("bh_chymd") & "")
             Dim Yuhyung As String = Trim(rs.Rows(0)("bh_yuhyung") & "")
             Dim DrNM As String = ""
             Dim DrCode As String = ""
@@ -374,7 +372,7 @@ Partial Public Class Server
             End If
 
             Dim gubun As Int32
-            If JupsuOK(chart, Suname, Jinryo, Jumin, Yuhyung, chshymd, kwamokcode, gubun) = False Then
+            If JupsuOK(chart, Suname, Jinryo, Jumin, Yuhyung, Chymd, kwamokcode, gubun) = False Then
                 JupsuRequest = gubun
                 Exit Function
             End If

@@ -16,89 +16,87 @@ Partial Public Class Server
     Inherits Form
 
     Private Function Hsn4ReadFromDR(dR As DataRow) As HistorySN4
-        Dim hsn3 As HistorySN4
-        hsn3 = New HistorySN4
-        Dim jail As String
+        Dim hsn4 As HistorySN4
+        hsn4 = New HistorySN4
         Dim strSql As String
-        jail = DR("jr_saup")
         Dim Apply As String = DR("jr_ymd")
 
-        hsn3.Auto = DR("jr_auto")
-        hsn3.PatId = DR("jr_chart")
-        hsn3.PatNM = DR("jr_suname")
+        hsn4.Auto = DR("jr_auto")
+        hsn4.PatId = DR("jr_chart")
+        hsn4.PatNM = DR("jr_suname")
 
         ' Visit types not listed here leave the insurance fields unset.
         Select Case DR("jr_yuhyung")
             Case "04"
-                Dim cgu As String = ""
+                Dim itauto As String = ""
                 ' An empty or "0" result maps to health insurance. Any value not listed leaves
                 ' both insurance fields unset.
-                Select Case CStr(InsureDetail(DR("jr_saup"), DR("jr_chart"), DR("jr_weibgu"), DR("jr_ymd"), cgu))
+                Select Case CStr(InsureDetail(DR("jr_saup"), DR("jr_chart"), DR("jr_weibgu"), DR("jr_ymd"), itauto))
                     Case "", "0"
-                        hsn3.InSureTypeNM = "건강보험"
-                        hsn3.InSureTypeCD = "P01"
+                        hsn4.InSureTypeNM = "건강보험"
+                        hsn4.InSureTypeCD = "P01"
                     Case "1"
-                        hsn3.InSureTypeNM = "공상"
-                        hsn3.InSureTypeCD = "P04"
+                        hsn4.InSureTypeNM = "공상"
+                        hsn4.InSureTypeCD = "P04"
                     Case "4"
-                        hsn3.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(건강보험)"
-                        hsn3.InSureTypeCD = "P06"
+                        hsn4.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(건강보험)"
+                        hsn4.InSureTypeCD = "P06"
                     Case "7"
-                        hsn3.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(상이처, 무자격자)"
-                        hsn3.InSureTypeCD = "P07"
+                        hsn4.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(상이처, 무자격자)"
+                        hsn4.InSureTypeCD = "P07"
                     Case "C"
-                        hsn3.InSureTypeNM = "차상위 희귀질환 본인부담경감대상자"
-                        hsn3.InSureTypeCD = "P08"
+                        hsn4.InSureTypeNM = "차상위 희귀질환 본인부담경감대상자"
+                        hsn4.InSureTypeCD = "P08"
                     Case "E"
-                        hsn3.InSureTypeNM = "차상위 만성질환, 18세미만 본인부담경감대상자"
-                        hsn3.InSureTypeCD = "P09"
+                        hsn4.InSureTypeNM = "차상위 만성질환, 18세미만 본인부담경감대상자"
+                        hsn4.InSureTypeCD = "P09"
                     Case "G"
-                        hsn3.InSureTypeNM = "긴급복지 의료지원대상자"
-                        hsn3.InSureTypeCD = "P11"
+                        hsn4.InSureTypeNM = "긴급복지 의료지원대상자"
+                        hsn4.InSureTypeCD = "P11"
                     Case "H"
-                        hsn3.InSureTypeNM = "희귀난치성질환 지원대상자"
-                        hsn3.InSureTypeCD = "P12"
+                        hsn4.InSureTypeNM = "희귀난치성질환 지원대상자"
+                        hsn4.InSureTypeCD = "P12"
                 End Select
             Case "05"
-                Dim tgu As String = ""
-                ' InsureDetail runs before JongblDetail, and both take tgu.
-                Dim imsiGu As String = InsureDetail(DR("jr_saup"), DR("jr_chart"), DR("jr_weibgu"), DR("jr_ymd"), tgu)
-                Dim imsiSt As String = JongblDetail(tgu, DR("jr_saup"), DR("jr_weibgu"), DR("jr_chart"), DR("jr_ymd"), DR("jr_jongbl"))
+                Dim itauto As String = ""
+                ' InsureDetail runs before JongblDetail, and both take itauto.
+                Dim imsiGu As String = InsureDetail(DR("jr_saup"), DR("jr_chart"), DR("jr_weibgu"), DR("jr_ymd"), itauto)
+                Dim imsiSt As String = JongblDetail(itauto, DR("jr_saup"), DR("jr_weibgu"), DR("jr_chart"), DR("jr_ymd"), DR("jr_jongbl"))
                 ' An InsureDetail result of "4" overrides whatever JongblDetail returned.
                 Select Case imsiGu
                     Case "4"
-                        hsn3.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(건강보험)"
-                        hsn3.InSureTypeCD = "P06"
+                        hsn4.InSureTypeNM = "보훈위탁진료 요양기관의 보훈 국비환자(건강보험)"
+                        hsn4.InSureTypeCD = "P06"
                     Case Else
                         ' JongblDetail results other than 1, 2, 4 and 9 leave the insurance fields
                         ' unset.
                         Select Case imsiSt
                             Case "1"
-                                hsn3.InSureTypeNM = "급여1종"
-                                hsn3.InSureTypeCD = "P01"
+                                hsn4.InSureTypeNM = "급여1종"
+                                hsn4.InSureTypeCD = "P01"
                             Case "2"
-                                hsn3.InSureTypeNM = "급여2종"
-                                hsn3.InSureTypeCD = "P01"
+                                hsn4.InSureTypeNM = "급여2종"
+                                hsn4.InSureTypeCD = "P01"
                             Case "4"
-                                hsn3.InSureTypeNM = "행려"
-                                hsn3.InSureTypeCD = "P05"
+                                hsn4.InSureTypeNM = "행려"
+                                hsn4.InSureTypeCD = "P05"
                             Case "9"
-                                hsn3.InSureTypeNM = "외국인"
-                                hsn3.InSureTypeCD = "P05"
+                                hsn4.InSureTypeNM = "외국인"
+                                hsn4.InSureTypeCD = "P05"
                         End Select
                 End Select
             Case "06"
-                hsn3.InSureTypeNM = "일반"
-                hsn3.InSureTypeCD = "P05"
+                hsn4.InSureTypeNM = "일반"
+                hsn4.InSureTypeCD = "P05"
             Case "07"
-                hsn3.InSureTypeNM = "자동차보험"
-                hsn3.InSureTypeCD = "P02"
+                hsn4.InSureTypeNM = "자동차보험"
+                hsn4.InSureTypeCD = "P02"
             Case "08"
-                hsn3.InSureTypeNM = "산재보험"
-                hsn3.InSureTypeCD = "P03"
+                hsn4.InSureTypeNM = "산재보험"
+                hsn4.InSureTypeCD = "P03"
             Case "09"
-                hsn3.InSureTypeNM = "100%"
-                hsn3.InSureTypeCD = "P05"
+                hsn4.InSureTypeNM = "100%"
+                hsn4.InSureTypeCD = "P05"
         End Select
 
         ' Keeps doctor rows whose start is on or before the visit date and whose end is on or
@@ -112,56 +110,55 @@ Partial Public Class Server
 
         ' With no matching doctor, both fields become empty strings rather than staying unset.
         If dt.Rows.Count <> 0 Then
-            hsn3.DoctorNM = dt.Rows(0)("doctor_name")
-            hsn3.DoctorNo = dt.Rows(0)("doctor_meonheo")
+            hsn4.DoctorNM = dt.Rows(0)("doctor_name")
+            hsn4.DoctorNo = dt.Rows(0)("doctor_meonheo")
         Else
-            hsn3.DoctorNM = ""
-            hsn3.DoctorNo = ""
+            hsn4.DoctorNM = ""
+            hsn4.DoctorNo = ""
         End If
         ' Expects an 8-character yyyyMMdd value and rewrites it as yyyy-MM-dd. No check is made,
         ' so a shorter value yields a malformed string.
-        hsn3.BirthYmd = Strings.Left(DR("jr_birthday"), 4) & "-" & Mid(DR("jr_birthday"), 5, 2) & "-" & Mid(DR("jr_birthday"), 7, 2)
+        hsn4.BirthYmd = Strings.Left(DR("jr_birthday"), 4) & "-" & Mid(DR("jr_birthday"), 5, 2) & "-" & Mid(DR("jr_birthday"), 7, 2)
         ' Sex codes other than M and F leave PatSex unset.
         Select Case DR("jr_sex")
             Case "M"
-                hsn3.PatSex = "남성"
+                hsn4.PatSex = "남성"
             Case "F"
-                hsn3.PatSex = "여성"
+                hsn4.PatSex = "여성"
         End Select
-        hsn3.TrtYmd = Strings.Left(DR("jr_ymd"), 4) & "-" & Mid(DR("jr_ymd"), 5, 2) & "-" & Mid(DR("jr_ymd"), 7, 2)
+        hsn4.TrtYmd = Strings.Left(DR("jr_ymd"), 4) & "-" & Mid(DR("jr_ymd"), 5, 2) & "-" & Mid(DR("jr_ymd"), 7, 2)
         ' The codes "01" to "04" select WKSREC entries 1 to 4. Any other code leaves every
         ' hospital field unset.
         Select Case DR("jr_saup")
             Case "01"
-                hsn3.HospNM = WKSREC(1).SangHo
-                hsn3.HospCD = WKSREC(1).Yoyangno
+                hsn4.HospNM = WKSREC(1).SangHo
+                hsn4.HospCD = WKSREC(1).Yoyangno
                 ' Contact fields that are Nothing are sent as empty strings, so they are never
                 ' null.
-                hsn3.HospTel = If(WKSREC(1).TelNo Is Nothing, "", WKSREC(1).TelNo)
-                hsn3.HospFax = If(WKSREC(1).FaxNo Is Nothing, "", WKSREC(1).FaxNo)
-                hsn3.HospEmail = If(WKSREC(1).EmailAddr Is Nothing, "", WKSREC(1).EmailAddr)
+                hsn4.HospTel = If(WKSREC(1).TelNo Is Nothing, "", WKSREC(1).TelNo)
+                hsn4.HospFax = If(WKSREC(1).FaxNo Is Nothing, "", WKSREC(1).FaxNo)
+                hsn4.HospEmail = If(WKSREC(1).EmailAddr Is Nothing, "", WKSREC(1).EmailAddr)
             Case "02"
-                hsn3.HospNM = WKSREC(2).SangHo
-                hsn3.HospCD = WKSREC(2).Yoyangno
-                hsn3.HospTel = If(WKSREC(2).TelNo Is Nothing, "", WKSREC(2).TelNo)
-                hsn3.HospFax = If(WKSREC(2).FaxNo Is Nothing, "", WKSREC(2).FaxNo)
-                hsn3.HospEmail = If(WKSREC(2).EmailAddr Is Nothing, "", WKSREC(2).EmailAddr)
+                hsn4.HospNM = WKSREC(2).SangHo
+                hsn4.HospCD = WKSREC(2).Yoyangno
+                hsn4.HospTel = If(WKSREC(2).TelNo Is Nothing, "", WKSREC(2).TelNo)
+                hsn4.HospFax = If(WKSREC(2).FaxNo Is Nothing, "", WKSREC(2).FaxNo)
+                hsn4.HospEmail = If(WKSREC(2).EmailAddr Is Nothing, "", WKSREC(2).EmailAddr)
             Case "03"
-                hsn3.HospNM = WKSREC(3).SangHo
-                hsn3.HospCD = WKSREC(3).Yoyangno
-                hsn3.HospTel = If(WKSREC(3).TelNo Is Nothing, "", WKSREC(3).TelNo)
-                hsn3.HospFax = If(WKSREC(3).FaxNo Is Nothing, "", WKSREC(3).FaxNo)
-                hsn3.HospEmail = If(WKSREC(3).EmailAddr Is Nothing, "", WKSREC(3).EmailAddr)
+                hsn4.HospNM = WKSREC(3).SangHo
+                hsn4.HospCD = WKSREC(3).Yoyangno
+                hsn4.HospTel = If(WKSREC(3).TelNo Is Nothing, "", WKSREC(3).TelNo)
+                hsn4.HospFax = If(WKSREC(3).FaxNo Is Nothing, "", WKSREC(3).FaxNo)
+                hsn4.HospEmail = If(WKSREC(3).EmailAddr Is Nothing, "", WKSREC(3).EmailAddr)
             Case "04"
-                hsn3.HospNM = WKSREC(4).SangHo
-                hsn3.HospCD = WKSREC(4).Yoyangno
-                hsn3.HospTel = If(WKSREC(4).TelNo Is Nothing, "", WKSREC(4).TelNo)
-                hsn3.HospFax = If(WKSREC(4).FaxNo Is Nothing, "", WKSREC(4).FaxNo)
-                hsn3.HospEmail = If(WKSREC(4).EmailAddr Is Nothing, "", WKSREC(4).EmailAddr)
+                hsn4.HospNM = WKSREC(4).SangHo
+                hsn4.HospCD = WKSREC(4).Yoyangno
+                hsn4.HospTel = If(WKSREC(4).TelNo Is Nothing, "", WKSREC(4).TelNo)
+                hsn4.HospFax = If(WKSREC(4).FaxNo Is Nothing, "", WKSREC(4).FaxNo)
+                hsn4.HospEmail = If(WKSREC(4).EmailAddr Is Nothing, "", WKSREC(4).EmailAddr)
         End Select
-        hsn3.DiagCD = DR("jr_skcode")
-        strSql = Nothing
-        Return hsn3
+        hsn4.DiagCD = DR("jr_skcode")
+        Return hsn4
     End Function
 
     Private Function Hsn3ReadFromDR(dr As DataRow) As HistorySN3

@@ -21,9 +21,9 @@ Module modServer
 		'Variable     : 변수 문자열 배열
 		'eventId      : Json 문자 0:잘못된 문자열 1:변수문자열배열에 추가 2:변수문자열 분석 3:=> 1,2를 스탭으로
 
-		Dim strs() As String, Strval2 As String
-		Dim strvvv() As String
-		Dim j As Integer, l As Integer
+		Dim strs() As String, pair As String
+		Dim keyValue() As String
+		Dim j As Integer
 		Dim C1 As String
 		Dim Variable2() As String
 
@@ -59,17 +59,16 @@ Module modServer
 		' IndexOutOfRangeException when eventId is 1.
 		ReDim Preserve Variable2(Variable.Count() - 1)
 
-		For Each Strval2 In strs
-			' An empty line, or a pair without a colon, has no strvvv(1). That throws when
+		For Each pair In strs
+			' An empty line, or a pair without a colon, has no keyValue(1). That throws when
 			' eventId is 1.
-			strvvv = Split(Strval2, ":", 2)
-			l = strvvv.Length
+			keyValue = Split(pair, ":", 2)
 
 			If eventId = 1 Then
 				' All double quotes are removed, including any inside the value, and
 				' surrounding spaces are then trimmed.
-				strvvv(1) = Replace(strvvv(1), Chr(34), "")
-				Variable2(j) = Trim(strvvv(1))
+				keyValue(1) = Replace(keyValue(1), Chr(34), "")
+				Variable2(j) = Trim(keyValue(1))
 				j = j + 1
 			End If
 		Next
