@@ -30,24 +30,24 @@ Public Class DoctorRepository
     LIMIT 1"
 
 		Dim ds As DataTable = My_SELECT(myCon, myStr, WSREC.DBDir)
-		Dim saupNo As (saupNo As String, deptCD As String)
+		Dim info As (saupNo As String, deptCD As String)
 
 		' With no match the business unit becomes "01" and deptCD stays Nothing.
 		If ds.Rows.Count = 0 Then
-			saupNo.saupNo = "01"
+			info.saupNo = "01"
 
 		Else
 			With ds.Rows(0)
 
-				saupNo.saupNo = Trim(.Item("doctor_saup") & "")
+				info.saupNo = Trim(.Item("doctor_saup") & "")
 
-				saupNo.deptCD = Trim(.Item("doctor_kwamok") & "")
+				info.deptCD = Trim(.Item("doctor_kwamok") & "")
 
 			End With
 
 		End If
 
-		Return saupNo
+		Return info
 
 	End Function
 

@@ -3,36 +3,36 @@ Partial Public Class Server
     Inherits Form
 
     ''' <summary>
-    ''' ReturCode values: 1 means the visit was written, 3 means the reserved department's doctor or
-    ''' DrCode could not be resolved, 4 means a visit is already open today, 5 means the eligibility
+    ''' ReturnCode values: 1 means the visit was written, 3 means the reserved department or
+    ''' deptCD could not be resolved, 4 means a visit is already open today, 5 means the eligibility
     ''' result was 0. Jinchal is ByVal, so a switch to the reserved department is not seen by the
     ''' caller.
     ''' </summary>
-    Public Function JupsuOK(Chart As String, Name As String, Jinchal As String, regNum As String, yuhyung As String, Chymd As String, Kwamok As String, ByRef ReturCode As Integer) As Boolean
+    Public Function JupsuOK(Chart As String, Name As String, Jinchal As String, regNum As String, yuhyung As String, Chymd As String, Kwamok As String, ByRef ReturnCode As Integer) As Boolean
         Dim mySQL As String
         Dim myTable As DataTable
-        Dim Temp As String = Format(Date.Now, "yyyyMMdd")
-        Dim jinchalSeq As String,
+        Dim today As String = Format(Date.Now, "yyyyMMdd")
+        Dim saup As String,
              maejuk As String = "",
-             DrBohum As Boolean, DrMyung As String = "",
-             DrCode As String = "",
+             DrBohum As Boolean, maejukDeptCD As String = "",
+             deptCD As String = "",
               naiGaesan As String,
              becomeTime As String, WeibInfo As String = ""
         Dim 소견자료 As String = ""
-        ' Item1 becomes jd_saup. Item2 is compared with the reserved department's doctor code.
+        ' saupNo becomes jd_saup. deptCD is compared with the reserved department's.
         Dim drInfo = DoctorRepository.GetDoctorInfo(Jinchal)
-        jinchalSeq = drInfo.Item1
-        DrCode = drInfo.Item2
+        saup = drInfo.saupNo
+        deptCD = drInfo.deptCD
         Dim babyCheckFlag As String
         Dim motherChart As String = ""
         Dim motherYymd As String = ""
-        If BabyCheck(regNum, Temp) = "1" Then
+        If BabyCheck(regNum, today) = "1" Then
             babyCheckFlag = "1"
             MotherSeek(Chart, motherChart, motherYymd)
         Else
             babyCheckFlag = "0"
         End If
-        naiGaesan = Trim(WKSREC(jinchalSeq).Yoyangno)
+        naiGaesan = Trim(WKSREC(saup).Yoyangno)
 
 
         ' Setup61 is compared exactly with "N" here but case-insensitively when jd_qualify is
@@ -52,7 +52,7 @@ Partial Public Class Server
             End If
         Else
             ' Results other than 0, 1 and 2 leave DrBohum False, and registration goes on.
-            Dim iResult As Integer = QualifySeek(regNum, Name, jinchalSeq, naiGaesan, Temp, Jinchal, babyCheckFlag, motherYymd,
+            Dim iResult As Integer = QualifySeek(regNum, Name, saup, naiGaesan, today, Jinchal, babyCheckFlag, motherYymd,
                                 motherChart, yuhyung)
             Select Case iResult
                 Case 1 '자격에 문제가 없는 경우
@@ -69,7 +69,7 @@ Partial Public Class Server
                     DrBohum = True
                 Case 0
                     ' Returning here leaves jd and yk untouched.
-                    ReturCode = 5
+                    ReturnCode = 5
                     Return False
                 Case Else
 
@@ -78,7 +78,7 @@ Partial Public Class Server
 
 
         ' An existing visit today for the same chart, department and type, with jd_check below '4'
-        ' and not '2', blocks registration with ReturCode 4. These comparisons are on strings.
+        ' and not '2', blocks registration with ReturnCode 4. These comparisons are on strings.
         mySQL = String.Format(" SELECT * FROM jd 
                      WHERE jd_chart = '{0}'
                      AND jd_jinchal = '{1}'
@@ -106,29 +106,29 @@ Partial Public Class Server
                     End If
                 Next ii
                 drInfo = DoctorRepository.GetDoctorInfo(maejuk)
-                If drInfo.Item2 <> Nothing Then DrMyung = drInfo.Item2
-                ' DrCode is checked only here, when a reservation exists. Without one the visit is
-                ' written even when DrCode is empty.
-                If DrMyung = "" Or DrCode = "" Then
-                    ReturCode = 3 '진료과 의사명 확인불능
+                If drInfo.deptCD <> Nothing Then maejukDeptCD = drInfo.deptCD
+                ' deptCD is checked only here, when a reservation exists. Without one the visit is
+                ' written even when deptCD is empty.
+                If maejukDeptCD = "" Or deptCD = "" Then
+                    ReturnCode = 3 '진료과 의사명 확인불능
                     Return False
                 End If
                 ' Same department and same doctor: that reservation is closed and the visit keeps
                 ' Jinchal.
-                If maejuk = Jinchal And DrMyung = DrCode Then
+                If maejuk = Jinchal And maejukDeptCD = deptCD Then
                     mySQL = String.Format(" UPDATE yk SET yk_check = '1', yk_dc = '1'
                                      WHERE yk_chart = '{0}'
                                      AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') 
                                      AND yk_jinchal = '{1}' ", SqlEscape(Chart), SqlEscape(Jinchal))
                     My_EXECUTE(myCon, mySQL, WSREC.DBDir)
-                ElseIf maejuk <> Jinchal And DrMyung = DrCode Then
+                ElseIf maejuk <> Jinchal And maejukDeptCD = deptCD Then
                     mySQL = String.Format(" UPDATE yk SET yk_check = '1', yk_dc = '1' 
                                      WHERE yk_chart = '{0}'
                                      AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') 
                                      AND yk_jinchal = '{1}' ", SqlEscape(Chart), SqlEscape(maejuk))
                     My_EXECUTE(myCon, mySQL, WSREC.DBDir)
                     Jinchal = maejuk
-                ElseIf maejuk <> Jinchal And DrMyung <> DrCode Then
+                ElseIf maejuk <> Jinchal And maejukDeptCD <> deptCD Then
                 End If
             End If
 
@@ -146,7 +146,7 @@ Partial Public Class Server
                         jd_qualify, jd_revisit, jd_etc1, jd_etc2, jd_etc3, jd_indate, jd_etc4, jd_etc20 )
                         VALUES (
                         DATE_FORMAT(now(), '%Y%m%d'), '{0}', '{1}', '{2}', '{3}', '0', '{4}', '', '{5}',
-                        '{6}', '0', '{7}', '{8}', '', 'Medihome', '', '1', '0', '', ", SqlEscape(becomeTime), SqlEscape(Chart), SqlEscape(Jinchal), SqlEscape(jinchalSeq), SqlEscape(Name), SqlEscape(WeibInfo), SqlEscape(naiGaesan), SqlEscape(yuhyung), SqlEscape(Chymd))
+                        '{6}', '0', '{7}', '{8}', '', 'Medihome', '', '1', '0', '', ", SqlEscape(becomeTime), SqlEscape(Chart), SqlEscape(Jinchal), SqlEscape(saup), SqlEscape(Name), SqlEscape(WeibInfo), SqlEscape(naiGaesan), SqlEscape(yuhyung), SqlEscape(Chymd))
 
             ' jd_qualify: when Setup61 is not "Y" (compared case-insensitively) it is always 'Y'.
             ' Without certificate settings it is 'P' for DrBohum, else 'Y'. With them it is 'N'
@@ -170,17 +170,17 @@ Partial Public Class Server
             End If
             mySQL = mySQL & String.Format(" 'Y', '{0}', '0', '', DATE_FORMAT(now(),'%Y%m%d%H%i%s'), '', '1') ", SqlEscape(Kwamok))
             My_EXECUTE(myCon, mySQL, WSREC.DBDir)
-            ReturCode = 1
+            ReturnCode = 1
             Return True
         Else
-            ReturCode = 4
+            ReturnCode = 4
             Return False
         End If
     End Function
     Private Sub bhInsert(Yuhyung As String, Saupkiho As String, Sisulkiho As String, Jongbl As String, Chart As String,
                          Jumin As String, Suname As String)
         Dim mySQL As String
-        Dim temp As String = Date.Now.ToString("yyyyMMdd")
+        Dim today As String = Date.Now.ToString("yyyyMMdd")
         Dim wjAuto As Integer
 
         ' With no wj row, wjAuto stays 0 and is written as bh_wjauto.
@@ -194,7 +194,7 @@ Partial Public Class Server
         Dim bhData As BhModel
         With bhData
             .chart = Chart
-            .chymd = temp
+            .chymd = today
             .wjauto = wjAuto
             .yuhyung = Yuhyung
             .saupkiho = Saupkiho

@@ -13,12 +13,12 @@ Partial Public Class Server
     ''' <summary>
     ''' Issues the receipt of a card payment made in the app: the receipt row in sn&lt;yyyy&gt; of the
     ''' payment date, its amounts by item (st&lt;yyyy&gt;) and lines (sl&lt;yyyy&gt;), and the card
-    ''' approval in medisunap. Bdy gets the new receipt key. All or nothing: False when any of it
+    ''' approval in medisunap. snAuto gets the new receipt key. All or nothing: False when any of it
     ''' cannot be written.
     ''' </summary>
     Private Function youngsuCall(snPR As ModMedihome.snBPayRecord, stbR As ModMedihome.stbRecord, slbR() As ModMedihome.slbRecord, User As pelnodexVarSetup.clsVarSetup.userRecord,
                                  halbu As String, snbAuto As Double, sunapkumak As Double, Retcd As String, AprvNo As String, AprvYmd As String, AprvTime As String,
-                                 AprvAmt As String, AcquireCD As String, Vanretmsg As String, DcAmt As String, PayID As String, ByRef Bdy As Double) As Boolean
+                                 AprvAmt As String, AcquireCD As String, Vanretmsg As String, DcAmt As String, PayID As String, ByRef snAuto As Double) As Boolean
         Dim year = Strings.Left(snPR.Snymd, 4)
         Dim tr As MySqlTransaction = Nothing
         Try
@@ -39,11 +39,11 @@ Partial Public Class Server
                       .Sunapgu, .Magamgu, .chongKumak, .chungKumak, .BoninKumak, .bigupKumak, .Cash, .Card, .cashYongKumak, .KiCash, .KiCard, .KiCashYong,
                       .dcKumak, .dcSayu, .misuKumak, .misuSayu, .Hbymd, User.ID, .ComputerName, .JobGubun})
                 sn.ExecuteNonQuery()
-                Bdy = sn.LastInsertedId
+                snAuto = sn.LastInsertedId
             End With
 
             Dim columns As New List(Of String) From {"st_snauto", "st_sanghan"}
-            Dim values As New List(Of Object) From {Bdy, stbR.sangKumak}
+            Dim values As New List(Of Object) From {snAuto, stbR.sangKumak}
             For i = 1 To 34
                 Dim x = ReceiptItems(i)
                 columns.AddRange({$"st_g{x}", $"st_g{x}chung", $"st_g{x}all", $"st_b{x}", $"st_s_{x}"})
@@ -58,14 +58,14 @@ Partial Public Class Server
                         sl_bigupkumak, sl_fymd, sl_lymd, sl_ohcode, sl_omcode)
                         VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19, @p20, @p21,
                         @p22, @p23, @p24, @p25, @p26) ",
-                        {Bdy, i, .ysCode, .yCode, .ysMyung, .Yakgu, .hCode, .mCode, .Gasan, .ysGu, .Gu, .Wecode, .Ilto, .Haesu, .Chongto, .hToyak, .Danga, .Kumak,
+                        {snAuto, i, .ysCode, .yCode, .ysMyung, .Yakgu, .hCode, .mCode, .Gasan, .ysGu, .Gu, .Wecode, .Ilto, .Haesu, .Chongto, .hToyak, .Danga, .Kumak,
                          .bonKumak, .chungKumak, .allKumak, .selectKumak, .bigupKumak, .Fymd, .Lymd, .ohCode, .omCode}).ExecuteNonQuery()
                 End With
             Next
 
             ParamCommand(tr, " INSERT INTO medisunap (mh_payid, mh_chart, mh_snauto, mh_snbauto, mh_ymd, mh_retcd, mh_aprvno, mh_aprvymd, mh_aprvtime, mh_aprvamt,
                 mh_halbu, mh_acquirecd, mh_vanretmsg, mh_dcamt, mh_aprvcancel) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, '0') ",
-                {PayID, snPR.Chart, Bdy, snbAuto, snPR.Snymd, Retcd, AprvNo, AprvYmd, AprvTime, Val(AprvAmt), halbu, AcquireCD, Vanretmsg, Val(DcAmt)}).ExecuteNonQuery()
+                {PayID, snPR.Chart, snAuto, snbAuto, snPR.Snymd, Retcd, AprvNo, AprvYmd, AprvTime, Val(AprvAmt), halbu, AcquireCD, Vanretmsg, Val(DcAmt)}).ExecuteNonQuery()
             tr.Commit()
             Return True
         Catch ex As MySqlException

@@ -69,7 +69,7 @@ Partial Public Class Server
         Dim oSLbR() As ModMedihome.slbRecord
         Dim oSNBLR() As ModMedihome.snblRecord = Nothing
         Dim saveBun As Boolean
-        Dim Bdy As Double
+        Dim snAuto As Double
         Dim snblIndex As Integer
         oSTbR = New ModMedihome.stbRecord
         ' stbToSt adds items 1 to 34, so hkR needs an upper bound of 34.
@@ -123,13 +123,13 @@ Partial Public Class Server
         ' yCode.
         slSort(oSLbR)
         ' The receipt is issued before any snbatchlist row is written, so a failed youngsuCall
-        ' leaves the batch, its lines and the deposits as they were. Bdy, as left after this
-        ' call, becomes snAuto on every payment line.
-        If Not youngsuCall(oSNPR, oSTbR, oSLbR, CurrentUser, halbu, snbAuto, sunapkumak, Retcd, AprvNo, AprvYmd, AprvTime, AprvAmt, AcquireCD, Vanretmsg, DcAmt, PayID, Bdy) Then
+        ' leaves the batch, its lines and the deposits as they were. snAuto, the new receipt's
+        ' key, goes on every payment line.
+        If Not youngsuCall(oSNPR, oSTbR, oSLbR, CurrentUser, halbu, snbAuto, sunapkumak, Retcd, AprvNo, AprvYmd, AprvTime, AprvAmt, AcquireCD, Vanretmsg, DcAmt, PayID, snAuto) Then
             paymentChartAdd = False
             Exit Function
         End If
-        snblAdd(oSNBLR, Bdy)
+        snblAdd(oSNBLR, snAuto)
         paymentChartAdd = True
     End Function
 

@@ -344,7 +344,6 @@ Partial Public Class Server
     ''' fields and the last row wins.
     ''' </summary>
     Private Function scRInput(snbAuto As Double) As Boolean
-        Dim today As String = DateTime.Now.ToString("yyyyMMdd")
 
         With ChartInfo
             Dim sql As String
