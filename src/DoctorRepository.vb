@@ -29,15 +29,15 @@ Public Class DoctorRepository
     ORDER BY doctor_ymd DESC 
     LIMIT 1"
 
-		Dim ds As DataTable = My_SELECT(myCon, myStr, WSREC.DBDir)
+		Dim dt As DataTable = My_SELECT(myCon, myStr, WSREC.DBDir)
 		Dim info As (saupNo As String, deptCD As String)
 
 		' With no match the business unit becomes "01" and deptCD stays Nothing.
-		If ds.Rows.Count = 0 Then
+		If dt.Rows.Count = 0 Then
 			info.saupNo = "01"
 
 		Else
-			With ds.Rows(0)
+			With dt.Rows(0)
 
 				info.saupNo = Trim(.Item("doctor_saup") & "")
 

@@ -300,16 +300,16 @@ Partial Public Class Server
                     AND (doctor_etc15 = '' or doctor_etc15 = '1')
                     ORDER BY doctor_name ASC ", SqlText(code))
         Rs = My_SELECT(myCon, query, WSREC.DBDir)
-        Dim temp As Int32
+        Dim i As Int32
         If Rs.Rows.Count <> 0 Then
-            ' The arrays are sized to the row count, and temp starts at 0. With no rows the
+            ' The arrays are sized to the row count, and i starts at 0. With no rows the
             ' function returns False and leaves both arrays untouched.
             ReDim DrNM(Rs.Rows.Count - 1)
             ReDim DrCode(Rs.Rows.Count - 1)
             For Each r As DataRow In Rs.Rows
-                DrNM(temp) = r("doctor_name")
-                DrCode(temp) = r("doctor_meonheo")
-                temp += 1
+                DrNM(i) = r("doctor_name")
+                DrCode(i) = r("doctor_meonheo")
+                i += 1
             Next
             DoctorJin1search = True
         Else

@@ -19,7 +19,7 @@ Partial Public Class Server
         Dim hsn4 As HistorySN4
         hsn4 = New HistorySN4
         Dim strSql As String
-        Dim Apply As String = DR("jr_ymd")
+        Dim jrYmd As String = DR("jr_ymd")
 
         hsn4.Auto = DR("jr_auto")
         hsn4.PatId = DR("jr_chart")
@@ -104,7 +104,7 @@ Partial Public Class Server
         ' doctor_ymd descending makes Rows(0) the latest row still in force.
         strSql = $" SELECT a.doctor_meonheo, a.doctor_name, b.kt_code, b.kt_myung 
                          FROM doctor a, kt b WHERE a.doctor_kwamok = substr(b.kt_code, 3, 2) And Left(kt_code, 2) = '16' 
-                         AND ((doctor_ymd <= '{Apply}' AND doctor_jungji >= '{Apply}') OR ( doctor_ymd <= '{Apply}' AND doctor_jungji = ''))
+                         AND ((doctor_ymd <= '{jrYmd}' AND doctor_jungji >= '{jrYmd}') OR ( doctor_ymd <= '{jrYmd}' AND doctor_jungji = ''))
                          AND  doctor_etc3 <> '1'  AND doctor_code = '{DR("jr_jinchal")}' ORDER BY doctor_code ASC, doctor_ymd DESC "
         Dim dt As DataTable = My_SELECT(myCon, strSql, WSREC.DBDir)
 

@@ -21,11 +21,11 @@ Module modServer
 		'Variable     : 변수 문자열 배열
 		'eventId      : Json 문자 0:잘못된 문자열 1:변수문자열배열에 추가 2:변수문자열 분석 3:=> 1,2를 스탭으로
 
-		Dim strs() As String, pair As String
+		Dim pairs() As String, pair As String
 		Dim keyValue() As String
 		Dim j As Integer
 		Dim C1 As String
-		Dim Variable2() As String
+		Dim values() As String
 
 		'변수배열 추가
 		For Each C1 In Variable
@@ -52,14 +52,14 @@ Module modServer
 
 		' Pairs are split at the commas outside quotes, and each pair at its first colon, so a
 		' value may hold either character.
-		strs = System.Text.RegularExpressions.Regex.Split(LineStr, ",(?=(?:[^""]*""[^""]*"")*[^""]*$)")
+		pairs = System.Text.RegularExpressions.Regex.Split(LineStr, ",(?=(?:[^""]*""[^""]*"")*[^""]*$)")
 
 		j = 0
 		' The value array matches the column count. A line with more pairs than columns throws
 		' IndexOutOfRangeException when eventId is 1.
-		ReDim Preserve Variable2(Variable.Count() - 1)
+		ReDim Preserve values(Variable.Count() - 1)
 
-		For Each pair In strs
+		For Each pair In pairs
 			' An empty line, or a pair without a colon, has no keyValue(1). That throws when
 			' eventId is 1.
 			keyValue = Split(pair, ":", 2)
@@ -68,11 +68,11 @@ Module modServer
 				' All double quotes are removed, including any inside the value, and
 				' surrounding spaces are then trimmed.
 				keyValue(1) = Replace(keyValue(1), Chr(34), "")
-				Variable2(j) = Trim(keyValue(1))
+				values(j) = Trim(keyValue(1))
 				j = j + 1
 			End If
 		Next
-		dt.Rows.Add(Variable2)
+		dt.Rows.Add(values)
 
 		Return dt
 
