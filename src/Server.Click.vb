@@ -16,22 +16,21 @@ Imports pelnodexCalculateStructure.clsCalculateStructure
 Partial Public Class Server
     Inherits System.Windows.Forms.Form
 
-    Private Async Sub ClientReceive(client As Net.Sockets.Socket, obj As String)
-        Dim jsonData As String = obj
+    Private Async Sub ClientReceive(client As Net.Sockets.Socket, jsonData As String)
         Dim joPat As JObject = JObject.Parse(jsonData)
         Dim joBuild As New JObject
         Dim cTitle = joPat.SelectToken("TITLE").ToString
 
         Dim ClassMedihome As New clsMedihome
 
-        Dim loToken As String = ""
+        Dim reply As String = ""
         If cTitle = "SendSMSData" Or cTitle = "SendKakao" Then
             Dim YoyangNo As String = ""
             Dim FChart As String = ""
             Dim FJinchal As String = ""
             Dim HpnCustom As String = ""
             Dim SMSgubun As Integer
-            Dim ch_CustomerNumber As String = ""
+            Dim patientURL As String = ""
             If cTitle = "SendSMSData" Then
                 Dim DTO_SMS As SmsDto = JsonConvert.DeserializeObject(Of SmsDto)(jsonData)
                 YoyangNo = DTO_SMS.YoyangNo
@@ -50,22 +49,22 @@ Partial Public Class Server
             Dim MyJoinArray As String() = Split(ClassMedihome.RequestGetJoinSvcYn(YoyangNo), "/")
             Dim YN = MyJoinArray(0)
             Dim RY = MyJoinArray(1)
-            Dim Mycipher As String
+            Dim joinCase As String
 
             If YN = "Y" And RY = "N" Then
-                Mycipher = "1"
+                joinCase = "1"
             ElseIf YN = "N" And RY = "Y" Then
-                Mycipher = "2"
+                joinCase = "2"
             ElseIf YN = "N" And RY = "N" Then
-                Mycipher = "0"
+                joinCase = "0"
             ElseIf YN = "Y" And RY = "Y" Then
-                Mycipher = "1"
+                joinCase = "1"
             Else
-                Mycipher = "0"
+                joinCase = "0"
             End If
             Dim myLink As String = ""
 
-            Select Case Mycipher
+            Select Case joinCase
                 Case "0"
                     SMSgubun = 0
                     myLink = ""
@@ -77,24 +76,23 @@ Partial Public Class Server
                     myLink = "HPN_0008"
             End Select
 
-            Dim LoginByYoyangNo As String
+            Dim agreeYN As String
             If ClassMedihome.RequestGetJoinSvcYnPatient(YoyangNo, FChart) = "N" Then
-                LoginByYoyangNo = "N"
                 Return
             Else
-                LoginByYoyangNo = "Y"
-                ch_CustomerNumber = ClassMedihome.RequestURL(FChart, YoyangNo, False, Nothing)
+                agreeYN = "Y"
+                patientURL = ClassMedihome.RequestURL(FChart, YoyangNo, False, Nothing)
             End If
 
             If cTitle = "SendSMSData" Then
-                Dim objSMS As New With {.TITLE = "SendSMSData", .Result = LoginByYoyangNo, .HPNnum = myLink, .URL = ch_CustomerNumber, .Chart = FChart, .YoyangNo = YoyangNo, .Jinchal = FJinchal, .SMSgubun = SMSgubun, .HPNcustom = HpnCustom}
-                loToken = JsonConvert.SerializeObject(objSMS, Formatting.Indented)
+                Dim objSMS As New With {.TITLE = "SendSMSData", .Result = agreeYN, .HPNnum = myLink, .URL = patientURL, .Chart = FChart, .YoyangNo = YoyangNo, .Jinchal = FJinchal, .SMSgubun = SMSgubun, .HPNcustom = HpnCustom}
+                reply = JsonConvert.SerializeObject(objSMS, Formatting.Indented)
             ElseIf cTitle = "SendKakao" Then
                 Try
                     ClassMedihome.RequestSendNotification(SMSgubun, FChart, YoyangNo, myLink, "", FJinchal, HpnCustom, AddressOf ClassMedihome.InvokeMedihomeResult)
 
                     Dim ObjSaveSent = New With {.TITLE = "SendKakao", .YoyangNo = YoyangNo, .Chart = FChart, .Jinchal = FJinchal, .SMSgubun = SMSgubun, .HPNCustom = HpnCustom}
-                    loToken = JsonConvert.SerializeObject(ObjSaveSent, Formatting.Indented)
+                    reply = JsonConvert.SerializeObject(ObjSaveSent, Formatting.Indented)
                 Catch ex As Exception
                 End Try
             End If
@@ -103,7 +101,7 @@ Partial Public Class Server
         ElseIf cTitle = "NewLoad" Then
             joBuild.Add("TITLE", "NewLoad")
             joBuild.Add("Result", RequestGetJoinSvc)
-            loToken = joBuild.ToString
+            reply = joBuild.ToString
         ElseIf cTitle = "RequestSetSvcYN" Then
             Dim Yoyangno = joPat.SelectToken("Yoyangno").ToString
             Dim Chart = joPat.SelectToken("Chart").ToString
@@ -160,16 +158,16 @@ Partial Public Class Server
                 modCommon.My_EXECUTE(modCommon.myCon, szSQL, modCommon.WSREC.DBDir)
                 joBuild.Add("TITLE", "snDeleteRequest")
                 joBuild.Add("RESULT", "True")
-                loToken = joBuild.ToString
+                reply = joBuild.ToString
             Else
                 joBuild.Add("TITLE", "snDeleteRequest")
                 joBuild.Add("RESULT", "False")
-                loToken = joBuild.ToString
+                reply = joBuild.ToString
             End If
 
 
         End If
-        Dim bytArr As Byte() = Encoding.UTF8.GetBytes(loToken)
+        Dim bytArr As Byte() = Encoding.UTF8.GetBytes(reply)
         client.Send(bytArr)
     End Sub
 

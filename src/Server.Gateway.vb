@@ -25,7 +25,7 @@ Partial Public Class Server
         On Error GoTo SendSMS_Err
         MHSMSSend_Center = False
         If dR("sms_center") = "N" Then
-            Dim v As String
+            Dim strSQL As String
             Dim tr_sendstat As String = ""
             Dim msgkey As String
 
@@ -45,28 +45,28 @@ Partial Public Class Server
             ' Messages whose HLen exceeds 90 go to MMS_MSG with the first 20 trimmed characters as
             ' the subject. Shorter ones go to SC_TRAN.
             If HLen(Trim(dR("sms_msg") & "")) > 90 Then
-                v = " INSERT INTO MMS_MSG (SUBJECT,PHONE,CALLBACK,STATUS,REQDATE,MSG,FILE_CNT,FILE_PATH1, EXPIRETIME, id, etc1, etc2) "
-                v = v & " VALUES (@subject,  @phone, "
-                v = v & " @callback, "
-                v = v & " '0', "
+                strSQL = " INSERT INTO MMS_MSG (SUBJECT,PHONE,CALLBACK,STATUS,REQDATE,MSG,FILE_CNT,FILE_PATH1, EXPIRETIME, id, etc1, etc2) "
+                strSQL = strSQL & " VALUES (@subject,  @phone, "
+                strSQL = strSQL & " @callback, "
+                strSQL = strSQL & " '0', "
                 ' Reserve "1" sends at the database server's current time. Any other value takes
                 ' the time from sms_sendymd.
                 If Trim(dR("sms_reserve") & "") = "1" Then
-                    v = v & "  GetDate(), "
+                    strSQL = strSQL & "  GetDate(), "
                 Else
-                    v = v & " CONVERT(datetime, @reqdate, 21), "
+                    strSQL = strSQL & " CONVERT(datetime, @reqdate, 21), "
                 End If
 
-                v = v & " @msg, "
-                v = v & " 0, "
-                v = v & " null, "
-                v = v & " '43200', "
-                v = v & " @id, "
-                v = v & " @etc1, "
-                v = v & " @etc2 ); "
+                strSQL = strSQL & " @msg, "
+                strSQL = strSQL & " 0, "
+                strSQL = strSQL & " null, "
+                strSQL = strSQL & " '43200', "
+                strSQL = strSQL & " @id, "
+                strSQL = strSQL & " @etc1, "
+                strSQL = strSQL & " @etc2 ); "
                 ' sms_sendymd is read as a 14-digit number and masked, so 12345678901234 becomes
                 ' "1234-56-78 90:12:34". CONVERT style 21 expects this layout.
-                MSSQLExecuteWithParams(msCon, v,
+                MSSQLExecuteWithParams(msCon, strSQL,
                     New SqlClient.SqlParameter("@subject", Microsoft.VisualBasic.Left(Trim(dR("sms_msg") & ""), 20)),
                     New SqlClient.SqlParameter("@phone", Replace(dR("sms_hptel") & "", "-", "")),
                     New SqlClient.SqlParameter("@callback", Replace(dR("sms_sendtel") & "", "-", "")),
@@ -76,19 +76,19 @@ Partial Public Class Server
                     New SqlClient.SqlParameter("@etc1", tr_sendstat),
                     New SqlClient.SqlParameter("@etc2", dR("sms_name") & ""))
             Else
-                v = "INSERT INTO SC_TRAN (TR_SENDDATE, TR_ID, TR_SENDSTAT, TR_MSGTYPE," &
+                strSQL = "INSERT INTO SC_TRAN (TR_SENDDATE, TR_ID, TR_SENDSTAT, TR_MSGTYPE," &
                         "TR_PHONE, TR_CALLBACK ,TR_MSG, TR_ETC1, TR_ETC2) VALUES "
 
-                v = v & "(@senddate, "
-                v = v & " @id,"
-                v = v & " '0',"
-                v = v & " '0',"
-                v = v & " @phone,"
-                v = v & " @callback,"
-                v = v & " @msg, "
-                v = v & " @etc1, "
-                v = v & " @etc2 );"
-                MSSQLExecuteWithParams(msCon, v,
+                strSQL = strSQL & "(@senddate, "
+                strSQL = strSQL & " @id,"
+                strSQL = strSQL & " '0',"
+                strSQL = strSQL & " '0',"
+                strSQL = strSQL & " @phone,"
+                strSQL = strSQL & " @callback,"
+                strSQL = strSQL & " @msg, "
+                strSQL = strSQL & " @etc1, "
+                strSQL = strSQL & " @etc2 );"
+                MSSQLExecuteWithParams(msCon, strSQL,
                     New SqlClient.SqlParameter("@senddate", Format(Val(dR("sms_sendymd") & ""), "0000-00-00 00:00:00")),
                     New SqlClient.SqlParameter("@id", msgkey & ""),
                     New SqlClient.SqlParameter("@phone", Replace(dR("sms_hptel") & "", "-", "")),
@@ -127,10 +127,10 @@ SendSMS_Err:
     ''' UPDATE changes nothing.
     ''' </summary>
     Private Sub SendCountAdd(Auto As Integer)
-        Dim v As String
-        v = String.Format(" SELECT snb_etc3 FROM snbatch WHERE snb_auto = {0}", Auto)
+        Dim Query As String
+        Query = String.Format(" SELECT snb_etc3 FROM snbatch WHERE snb_auto = {0}", Auto)
         Dim dt As DataTable
-        dt = My_SELECT(myCon, v, WSREC.DBDir)
+        dt = My_SELECT(myCon, Query, WSREC.DBDir)
         Dim iSendCnt As Integer
         If dt.Rows.Count = 0 Then
             iSendCnt = 1
@@ -138,8 +138,8 @@ SendSMS_Err:
             iSendCnt = Val(dt.Rows(0)("snb_etc3"))
             iSendCnt = iSendCnt + 1
         End If
-        v = String.Format(" UPDATE snbatch SET snb_etc3 = '{0}' WHERE snb_auto = {1} ", iSendCnt, Auto)
-        My_EXECUTE(myCon, v, WSREC.DBDir)
+        Query = String.Format(" UPDATE snbatch SET snb_etc3 = '{0}' WHERE snb_auto = {1} ", iSendCnt, Auto)
+        My_EXECUTE(myCon, Query, WSREC.DBDir)
     End Sub
 
     Public Sub ListenMedihomeServer(hostName As String, hostPort As Integer)
@@ -152,11 +152,10 @@ SendSMS_Err:
                 syncContext = SynchronizationContext.Current
 
 
-                Dim service_port As Int32 = hostPort
                 ' IPAddress.Parse accepts only a literal address. Any other value throws, and the
                 ' catch leaves ServerStatus False with the timer not started.
                 Dim Host As IPAddress = IPAddress.Parse(hostName)
-                _listener = New System.Net.Sockets.TcpListener(Host, service_port)
+                _listener = New System.Net.Sockets.TcpListener(Host, hostPort)
                 _listener.Start()
 
                 ServerStatus = True
@@ -181,7 +180,6 @@ SendSMS_Err:
             Clients.Add(client)
             Dim data As Byte()
             Dim listenData As String = Nothing
-            data = New Byte(4069) {}
             Dim stream As Net.Sockets.NetworkStream = client.GetStream()
             Dim bytes(4095) As Byte
             Try
@@ -300,7 +298,7 @@ SendSMS_Err:
     End Sub
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         Dim Query As String
-        Dim tp As String = DateTime.Now.ToString("yyyyMMdd")
+        Dim todayYmd As String = DateTime.Now.ToString("yyyyMMdd")
         ' mhte limits the table check to the first tick of each run.
         If mhte = False Then
             If IsTableExists(WSREC.DBDir, "MedihomeURL") = False Then
@@ -332,9 +330,8 @@ SendSMS_Err:
         End If
 
         Dim dt As DataTable
-        Query = Nothing
-        ' Only today's unsent rows are picked up. tp is yyyyMMdd, which fits mdh_ymd VARCHAR(8).
-        Query = " SELECT * FROM MedihomeURL WHERE mdh_ymd = '" & tp & "' and mdh_send = '0' "
+        ' Only today's unsent rows are picked up. todayYmd is yyyyMMdd, which fits mdh_ymd VARCHAR(8).
+        Query = " SELECT * FROM MedihomeURL WHERE mdh_ymd = '" & todayYmd & "' and mdh_send = '0' "
         dt = My_SELECT(myCon, Query, WSREC.DBDir)
         If dt.Rows.Count <> 0 Then
             For Each dR As DataRow In dt.Rows
@@ -379,25 +376,25 @@ SendSMS_Err:
     End Sub
 
     Private Function Hsn5ReadFromDr(dR As DataRow) As HistorySN5
-        Dim v As New HistorySN5
+        Dim hsn5 As New HistorySN5
 
-        v.clAuto = dR("cl_auto")
-        v.clSaup = dR("cl_saup")
-        v.clForm = dR("cl_form")
-        v.clNum = dR("cl_num")
-        v.clChart = dR("cl_chart")
+        hsn5.clAuto = dR("cl_auto")
+        hsn5.clSaup = dR("cl_saup")
+        hsn5.clForm = dR("cl_form")
+        hsn5.clNum = dR("cl_num")
+        hsn5.clChart = dR("cl_chart")
         ' cl_balhang is yyyyMMdd, so "12345678" becomes "1234-56-78".
-        v.clYmd = Microsoft.VisualBasic.Left(dR("cl_balhang"), 4) & "-" & Mid(dR("cl_balhang"), 5, 2) & "-" & Mid(dR("cl_balhang"), 7, 2)
+        hsn5.clYmd = Microsoft.VisualBasic.Left(dR("cl_balhang"), 4) & "-" & Mid(dR("cl_balhang"), 5, 2) & "-" & Mid(dR("cl_balhang"), 7, 2)
 
-        v.clDoctorNM = dR("cl_doctorname")
-        v.clDoctorCD = dR("cl_meonheo")
+        hsn5.clDoctorNM = dR("cl_doctorname")
+        hsn5.clDoctorCD = dR("cl_meonheo")
 
         ' Split on CR only. With CRLF separators, every item after the first starts with LF.
-        v.cldxCD = Microsoft.VisualBasic.Split(dR("dxCD"), Convert.ToChar(13))
-        v.cldxNM = Microsoft.VisualBasic.Split(dR("dxNM"), Convert.ToChar(13))
+        hsn5.cldxCD = Microsoft.VisualBasic.Split(dR("dxCD"), Convert.ToChar(13))
+        hsn5.cldxNM = Microsoft.VisualBasic.Split(dR("dxNM"), Convert.ToChar(13))
 
-        v.clOpinion = dR("Opinion")
-        Hsn5ReadFromDr = v
+        hsn5.clOpinion = dR("Opinion")
+        Hsn5ReadFromDr = hsn5
     End Function
 
 End Class

@@ -43,9 +43,8 @@ Partial Public Class Server
 
 
     Sub New()
-        Dim MName$ = "mileRioUnique"
         Dim createdNew As Boolean
-        appMutex = New Mutex(True, MName, createdNew)
+        appMutex = New Mutex(True, "mileRioUnique", createdNew)
         If Not createdNew Then End
 
         Dim GEI As New GlobalExceptionInjector
@@ -85,13 +84,10 @@ Partial Public Class Server
                 If software.GetValue("MediHome") Is Nothing Then
                     installing()
                 Else
-                    Dim GetReadKey As String = software.GetValue("MediHome").ToString
                     Dim EDLst As New List(Of String)
-                    Dim RDLst As New List(Of String)
                     For Each rVNM As String In regKey.GetValueNames()
                         If rVNM = "MediHome" Then
-                            Dim RegKeyR As String = regKey.GetValue("MediHome").ToString
-                            EDLst.Add(RegKeyR)
+                            EDLst.Add(regKey.GetValue("MediHome").ToString)
                         End If
                     Next
                     If EDLst.Count > 1 Then
@@ -136,8 +132,6 @@ Partial Public Class Server
     End Sub
 
     Public Sub installing()
-        Dim id As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent()
-        Dim principal As New Security.Principal.WindowsPrincipal(id)
         Dim strValue = CType(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\Run", "MediHome", Nothing), String)
 
         If strValue Is Nothing Then
@@ -184,16 +178,12 @@ Partial Public Class Server
                 Exit Sub
             End If
 
-            Dim pProcess() = Process.GetProcessesByName("MediGW")
-            For Each process As System.Diagnostics.Process In pProcess
-            Next
             If WSREC.MedihomeUsePC = "Y" And WSREC.MedihomePCgubun = "0" Then
                 ListenMedihomeServer(ModMedihome.BaseListR.실손보험청구.IP, CInt(ModMedihome.BaseListR.실손보험청구.ComPort))
                 ListenClickServer()
                 RequestGetJoinSvc = clsMedihome.RequestGetJoinSvcYn(WKSREC(1).Yoyangno)
 
-                Dim MedihomeEXE As String = ""
-                MedihomeEXE = Path.Combine(ModMedihome.BaseListR.실손보험청구.Path, "MEDIHOME", "HWN.Launcher.exe")
+                Dim MedihomeEXE As String = Path.Combine(ModMedihome.BaseListR.실손보험청구.Path, "MEDIHOME", "HWN.Launcher.exe")
                 If My.Computer.FileSystem.FileExists($"{BasePath}\HWN.Launcher.exe") Or My.Computer.FileSystem.FileExists($"{APPPath}MEDIHOME\HWN.Launcher.exe") Then
                     p.StartInfo.FileName = Path.GetFileName(MedihomeEXE)
                     Dim tmpArry = Split(ModMedihome.BaseListR.실손보험청구.CIcorpName, "/")
@@ -230,9 +220,8 @@ Partial Public Class Server
                                                End Sub
 
         Catch ex As Exception
-            Dim BP As String = BasePath
             Dim logDir As String = "MediHomeErrLog"
-            Dim logDirectory As String = System.IO.Path.Combine(BP, logDir)
+            Dim logDirectory As String = System.IO.Path.Combine(BasePath, logDir)
             If Not System.IO.Directory.Exists(logDirectory) Then
                 System.IO.Directory.CreateDirectory(logDirectory)
             End If
@@ -267,7 +256,7 @@ Partial Public Class Server
         Dim svCon As New MySql.Data.MySqlClient.MySqlConnection
         Dim HomeCon As New SqlConnection
 
-        Dim dR As DataTable
+        Dim dt As DataTable
         Dim strSQL As String
         Dim sqL As String
         Dim AutoSeq As Double
@@ -295,19 +284,19 @@ Partial Public Class Server
         strSQL = " SELECT * FROM brsmslist "
         strSQL += vbLf & " WHERE sms_click ='N' "
         strSQL += vbLf & " OR sms_center ='N' "
-        dR = My_SELECT(myCon, strSQL)
-        If dR.Rows.Count > 0 Then
-            For Each tdR As DataRow In dR.Rows
+        dt = My_SELECT(myCon, strSQL)
+        If dt.Rows.Count > 0 Then
+            For Each dR As DataRow In dt.Rows
 
-                AutoSeq = CDbl(tdR.Item("sms_auto"))
-                If MHSMSSend_Click(tdR, svCon) Then
+                AutoSeq = CDbl(dR.Item("sms_auto"))
+                If MHSMSSend_Click(dR, svCon) Then
 
                     sqL = "UPDATE brsmslist SET "
                     sqL += vbCrLf & " sms_click ='Y' "
                     sqL += vbCrLf & " WHERE sms_auto = " & AutoSeq & " "
                     My_EXECUTE(myCon, sqL)
 
-                    If MHSMSSend_Center(tdR, HomeCon) Then
+                    If MHSMSSend_Center(dR, HomeCon) Then
 
                         sqL = "UPDATE brsmslist SET "
                         sqL += vbCrLf & " sms_center ='Y' "
@@ -317,7 +306,7 @@ Partial Public Class Server
                 End If
             Next
         End If
-        dR = Nothing
+        dt = Nothing
 
         If HomeCon.State = ConnectionState.Open Then
             HomeCon.Close()

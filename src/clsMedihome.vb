@@ -91,9 +91,9 @@ Public Class clsMedihome
     ''' a_Customer/a_result/a_resultMsg/a_sncode/a_Time", or "" when the service refuses.
     ''' </summary>
     Public Function MediCardCancelRequest(Card As MediCardRecord) As String
-        Dim a = Post("card/cancel", Card)
-        If a("RESULT").ToString() <> "OK" Then Return ""
-        Return String.Join("/", New String() {a("CANCEL_DT"), a("TR_NO"), a("PLAN"), a("CHART"), a("YMD"), a("CUSTOMER"), a("RESULT"), a("RESULT_MSG"), a("SN_CODE"), a("TIME")})
+        Dim answer = Post("card/cancel", Card)
+        If answer("RESULT").ToString() <> "OK" Then Return ""
+        Return String.Join("/", New String() {answer("CANCEL_DT"), answer("TR_NO"), answer("PLAN"), answer("CHART"), answer("YMD"), answer("CUSTOMER"), answer("RESULT"), answer("RESULT_MSG"), answer("SN_CODE"), answer("TIME")})
     End Function
 
 End Class
